@@ -806,3 +806,127 @@ Public Class OrderRevisionBatch
     End Class
 
 End Class
+
+Public Class Order
+    Friend Sub New(poAccount As Account, poMarket As Market, poMessage As Messages.MsgOrderUpdateD)
+        Throw New NotImplementedException()
+    End Sub
+    Friend Sub New(poAccount As Account, poMarket As Market)
+        Throw New NotImplementedException()
+    End Sub
+    Public ReadOnly Property UniqueID As String
+        Get
+            Throw New NotImplementedException()
+        End Get
+    End Property
+    Public ReadOnly Property Account As Account
+        Get
+            Throw New NotImplementedException()
+        End Get
+    End Property
+    Public ReadOnly Property Market As Market
+        Get
+            Throw New NotImplementedException()
+        End Get
+    End Property
+    Public ReadOnly Property SubmitTime As Date
+        Get
+            Throw New NotImplementedException()
+        End Get
+    End Property
+    Public ReadOnly Property Time As Date
+        Get
+            Throw New NotImplementedException()
+        End Get
+    End Property
+    Public ReadOnly Property TradeDate As Date
+        Get
+            Throw New NotImplementedException()
+        End Get
+    End Property
+    Public ReadOnly Property IsWorking As Boolean
+        Get
+            Throw New NotImplementedException()
+        End Get
+    End Property
+    Public ReadOnly Property BuySell As BuySell
+        Get
+            Throw New NotImplementedException()
+        End Get
+    End Property
+    Public ReadOnly Property ExecutingLoginID As String
+        Get
+            Throw New NotImplementedException()
+        End Get
+    End Property
+    Public ReadOnly Property CurrentStopPrice As Decimal?
+        Get
+            Throw New NotImplementedException()
+        End Get
+    End Property
+    Public ReadOnly Property TrailPrice As Decimal?
+        Get
+            Throw New NotImplementedException()
+        End Get
+    End Property
+    Public ReadOnly Property ActivationData As ActivationData
+        Get
+            Throw New NotImplementedException()
+        End Get
+    End Property
+    Public ReadOnly Property ActivationType As ActivationType
+        Get
+            Throw New NotImplementedException()
+        End Get
+    End Property
+    Public ReadOnly Property CurrentMaxShow As Integer
+        Get
+            Throw New NotImplementedException()
+        End Get
+    End Property
+    Friend Sub CreateSubmit(poMarket As Market, poAccount As Account, penBuySell As BuySell, penPriceType As PriceType, penTimeType As TimeType, piVolume As Integer, poLimitPrice As Decimal?, poStopPrice As Decimal?, psTag As String, poTrailPrice As Decimal?, penActivationType As ActivationType, poActivationData As ActivationData, piMaxShow As Integer, poUser As User, piMaxVolume As Integer, pbPrimaryUser As Boolean)
+        Throw New NotImplementedException()
+    End Sub
+    Friend Sub CreateSubmit(poMarket As Market, poAccount As Account, penBuySell As BuySell, penPriceType As PriceType, penTimeType As TimeType, piVolume As Integer, poLimitPrice As Decimal?, poStopPrice As Decimal?, psTag As String, poTrailPrice As Decimal?, penActivationType As ActivationType, poActivationData As ActivationData, piMaxShow As Integer, psUsername As String, piMaxVolume As Integer, pbPrimaryUser As Boolean)
+        Throw New NotImplementedException()
+    End Sub
+    Friend Sub AddSubmissionOrder(poMessage As Messages.MsgOrderSubmission2, penActivationType As ActivationType)
+        Throw New NotImplementedException()
+    End Sub
+    Friend Function CreatePull(poUser As User) As Boolean
+        Throw New NotImplementedException()
+    End Function
+    Friend Function CreatePull(psUsername As String) As Boolean
+        Throw New NotImplementedException()
+    End Function
+    Friend Sub AddPullOrder(poMessage As Messages.MsgOrderPull2)
+        Throw New NotImplementedException()
+    End Sub
+    Friend Function CreateRevise(piVolume As Integer, poLimitPrice As Decimal?, poStopPrice As Decimal?, poTrailPrice As Decimal?, poActivationData As ActivationData, piMaxShow As Integer, poUser As User) As Boolean
+        Throw New NotImplementedException()
+    End Function
+    Friend Function CreateRevise(piVolume As Integer, poLimitPrice As Decimal?, poStopPrice As Decimal?, poTrailPrice As Decimal?, poActivationData As ActivationData, piMaxShow As Integer, psUsername As String) As Boolean
+        Throw New NotImplementedException()
+    End Function
+    Friend Sub AddRevisionOrder(poMessage As Messages.MsgOrderRevision2)
+        Throw New NotImplementedException()
+    End Sub
+    Friend Sub ProcessOrderUpdate(poUpdate As Messages.MsgOrderUpdateBaseD, poPerformance As Messages.MsgOrderPerformance3)
+        Throw New NotImplementedException()
+    End Sub
+    Friend Sub ProcessOrderFailed(poUpdate As Messages.MsgOrderUpdateBaseD, poPerformance As Messages.MsgOrderPerformance3)
+        Throw New NotImplementedException()
+    End Sub
+    Friend Sub ProcessOrderStatus(poUpdate As Messages.MsgOrderUpdateBaseD, poPerformance As Messages.MsgOrderPerformance3)
+        Throw New NotImplementedException()
+    End Sub
+    Friend Sub ProcessOrderTrade(poUpdate As Messages.MsgOrderUpdateBaseD, poPerformance As Messages.MsgOrderPerformance3)
+        Throw New NotImplementedException()
+    End Sub
+    Friend Sub ProcessOrderTradeLeg(poUpdate As Messages.MsgOrderUpdateBaseD, poPerformance As Messages.MsgOrderPerformance3)
+        Throw New NotImplementedException()
+    End Sub
+    Friend Function ProcessOrderPerformance(poMessage As Messages.MsgOrderPerformance3, poOrder As Messages.MsgOrderPerformance3.Order) As Boolean
+        Throw New NotImplementedException()
+    End Function
+End Class

@@ -1,0 +1,4 @@
+Public Class ContractDetails
+    Public Sub New()
+    End Sub
+End Class

@@ -1,0 +1,71 @@
+''' <summary> The Trader server type to connect to: the production system or a test environment. </summary>
+Public Enum APIServerType
+    Prod
+    Test
+End Enum
+
+''' <summary> The side of an order or leg; its value is the sign of a volume. </summary>
+Public Enum BuySell
+    Undefined = 0
+    Buy = 1
+    Sell = -1
+End Enum
+
+Public Enum PriceType
+    Market
+    Limit
+    StopMarket
+    StopLimit
+End Enum
+
+Public Enum TimeType
+    Normal
+    GoodTillCancelled
+    ImmediateAndCancel
+    FillOrKill
+End Enum
+
+Public Enum OrderStatus
+    NotSet
+    Sent
+    AwaitingExchangeResponse
+    Working
+    Finished
+    Rejected
+End Enum
+
+''' <summary> What a connection carries. </summary>
+Public Enum DriverMode
+    RepertoireTT
+    OrderRoute
+    MarketData
+    SDTrader
+End Enum
+
+Public Enum ChartDataType
+    Trades
+    Bars
+End Enum
+
+Public Enum MarketDataType
+    RealTime
+    Delayed
+    EMINI
+End Enum
+
+Public Enum OrderSource
+    API
+End Enum
+
+Public Enum DepthBuffer
+    NoSubscription
+    Small
+    Normal
+End Enum
+
+Public Enum DepthLevels
+    Undefined
+    Level1
+    Normal
+    All
+End Enum
