@@ -38,11 +38,59 @@ Namespace T4.Messages
         End Sub
 
         Public Property Result As LoginResult
+        Public Property Text As String
         Public Property UserID As String
         Public Property UserName As String
         Public Property ServerVersion As String
+        Public Property BrandName As String
+        Public Property Roles As New List(Of String)
+        Public Property Exchanges As New List(Of Exchange)
         ''' <summary> Messages sent with the answer, processed before it. </summary>
         Public Property Messages As New List(Of Message)
+
+        ''' <summary> An exchange the user may trade, and the kind of market data the user takes from it. </summary>
+        Public Class Exchange
+            Public Property ExchangeID As String
+            Public Property MarketDataType As Integer
+        End Class
+    End Class
+
+    ''' <summary> Sent by the client every few seconds; the server answers with its own time. </summary>
+    Public Class MsgHeartbeat
+        Inherits Message
+
+        Public Sub New()
+            MyBase.New(MessageType.Heartbeat)
+        End Sub
+
+        Public Property ServerTime As Date
+    End Class
+
+    ''' <summary> One account that the user may use. </summary>
+    Public Class MsgUserAccount
+        Inherits Message
+
+        Public Sub New()
+            MyBase.New(MessageType.UserAccount)
+        End Sub
+
+        Public Property UserID As String
+        Public Property AccountID As String
+        Public Property Account As String
+        Public Property AccountName As String
+        Public Property DisplayName As String
+    End Class
+
+    Public Class MsgUserSetting
+        Inherits Message
+
+        Public Sub New()
+            MyBase.New(MessageType.UserSetting)
+        End Sub
+
+        Public Property UserID As String
+        Public Property Name As String
+        Public Property Value As String
     End Class
 
     Public Class MsgConnectionSettings

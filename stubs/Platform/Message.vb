@@ -77,6 +77,12 @@ Namespace T4.Messages
         MarketDetails
         CreateUDS
         CreateUDSResponse
+        Heartbeat
+        ExchangeDetails
+        MarketListRequest
+        MarketListResult
+        MarketDepthSubscribe
+        ChangePassword
     End Enum
 
     ''' <summary> Values that the receiver attaches to a message; they never go on the wire. </summary>
