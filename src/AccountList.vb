@@ -73,9 +73,48 @@ Public Class AccountList
 #End Region
 
 #Region "Messages"
+    ''' <summary> Hands an account message to the account it names by AccountID. </summary>
     Friend Sub Message(ByVal poMessage As Messages.Message)
-        Throw New NotImplementedException()
+        Select Case poMessage.MessageType
+            Case Messages.MessageType.AccountDetails
+                Dim loMsg As Messages.MsgAccountDetails = DirectCast(poMessage, Messages.MsgAccountDetails)
+                GetAccount(loMsg.AccountID, poMessage)?.ProcessAccountDetails(loMsg)
+            Case Messages.MessageType.AccountUpdate
+                Dim loMsg As Messages.MsgAccountUpdate3 = DirectCast(poMessage, Messages.MsgAccountUpdate3)
+                GetAccount(loMsg.AccountID, poMessage)?.ProcessAccountUpdate(loMsg)
+            Case Messages.MessageType.AccountPosition
+                Dim loMsg As Messages.MsgAccountPosition2 = DirectCast(poMessage, Messages.MsgAccountPosition2)
+                GetAccount(loMsg.AccountID, poMessage)?.ProcessAccountPosition(loMsg)
+            Case Messages.MessageType.AccountSync
+                GetAccount(DirectCast(poMessage, Messages.MsgAccountSync).AccountID, poMessage)?.ProcessAccountComplete()
+            Case Messages.MessageType.OrderUpdateMulti
+                Dim loMsg As Messages.MsgOrderUpdateMultiD = DirectCast(poMessage, Messages.MsgOrderUpdateMultiD)
+                GetAccount(loMsg.AccountID, poMessage)?.ProcessOrderUpdate(loMsg)
+            Case Messages.MessageType.OrderPerformance
+                Dim loMsg As Messages.MsgOrderPerformance3 = DirectCast(poMessage, Messages.MsgOrderPerformance3)
+                GetAccount(loMsg.AccountID, poMessage)?.ProcessOrderPerformance(loMsg)
+            Case Messages.MessageType.AccountNotify
+                Dim loMsg As Messages.MsgAccountNotify = DirectCast(poMessage, Messages.MsgAccountNotify)
+                GetAccount(loMsg.AccountID, poMessage)?.ProcessAccountNotify(loMsg)
+            Case Messages.MessageType.AccountDayChange
+                Dim loMsg As Messages.MsgAccountDayChange = DirectCast(poMessage, Messages.MsgAccountDayChange)
+                GetAccount(loMsg.AccountID, poMessage)?.ProcessAccountDayChange(loMsg)
+            Case Messages.MessageType.AccountMarginResponse
+                Dim loMsg As Messages.MsgOrderMarginInquiryResponse = DirectCast(poMessage, Messages.MsgOrderMarginInquiryResponse)
+                GetAccount(loMsg.AccountID, poMessage)?.ProcessOrderMarginInquiryResponse(loMsg)
+            Case Else
+                Trace.WriteLine(String.Format("AccountList::Message Unhandled message: {0}", poMessage.MessageType), "T4API")
+        End Select
     End Sub
+
+    ''' <summary> The account the message names, or Nothing (traced) when the list does not hold it. </summary>
+    Private Function GetAccount(ByVal psAccountID As String, ByVal poMessage As Messages.Message) As Account
+        Dim loAccount As Account = Nothing
+        If psAccountID Is Nothing OrElse Not moDic.TryGetValue(psAccountID, loAccount) Then
+            Trace.WriteLine(String.Format("AccountList::Message {0} for an account not held: {1}", poMessage.MessageType, psAccountID), "Warning")
+        End If
+        Return loAccount
+    End Function
 #End Region
 
 End Class
