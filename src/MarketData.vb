@@ -1,6 +1,5 @@
 Public Class MarketData
     Public Sub New(poHost As Host)
-        Throw New NotImplementedException()
     End Sub
     Public ReadOnly Property Host As Host
         Get
@@ -8,13 +7,13 @@ Public Class MarketData
         End Get
     End Property
     Public Sub Dispose()
-        Throw New NotImplementedException()
+        ' Until the market-data side is written there is no state to set up or clear.
     End Sub
     Public Sub InitialiseConnectionData(penMode As DriverMode)
-        Throw New NotImplementedException()
+        ' Until the market-data side is written there is no state to set up or clear.
     End Sub
     Public Sub DeInitialiseConnectionData()
-        Throw New NotImplementedException()
+        ' Until the market-data side is written there is no state to set up or clear.
     End Sub
     Public Sub Message(poMessage As Messages.Message)
         Throw New NotImplementedException()

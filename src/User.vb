@@ -1,39 +1,100 @@
+Imports System.Collections.Concurrent
+
+''' <summary> A user of the platform: the master user logs the Host in. </summary>
 Public Class User
+    Private ReadOnly moHost As Host
+    Private msUserID As String = ""
+    Private msUsername As String
+    Private moRoles As New List(Of String)
+    Private ReadOnly moExchanges As New UserExchangeList
+
+    Friend ReadOnly Password As String
+    Friend ReadOnly NewPassword As String
+
+    Friend Sub New(ByVal poHost As Host, ByVal psUsername As String, ByVal psPassword As String, ByVal psNewPassword As String)
+        moHost = poHost
+        msUsername = psUsername
+        Password = psPassword
+        NewPassword = psNewPassword
+    End Sub
+
+    ''' <summary> The platform's ID of the user; "" until the login succeeds. </summary>
     Public ReadOnly Property UserID As String
         Get
-            Throw New NotImplementedException()
+            Return msUserID
         End Get
     End Property
+
     Public ReadOnly Property Username As String
         Get
-            Throw New NotImplementedException()
+            Return msUsername
         End Get
     End Property
-    Public Sub Process2FAResponse(poMessage As Messages.Msg2FactorAuthentication)
-        Throw New NotImplementedException()
-    End Sub
-    Public Function IsInRole(psRole As String) As Boolean
-        Throw New NotImplementedException()
+
+    Public Function IsInRole(ByVal psRole As String) As Boolean
+        Return moRoles.Contains(psRole, StringComparer.OrdinalIgnoreCase)
     End Function
+
+    ''' <summary> The exchanges the user may use, by ExchangeID. </summary>
     Public ReadOnly Property Exchanges As UserExchangeList
         Get
-            Throw New NotImplementedException()
+            Return moExchanges
         End Get
     End Property
+
+    ''' <summary> Takes the user's values from a successful login response. </summary>
+    Friend Sub ProcessLogin(ByVal poMessage As Messages.MsgLoginResponse2)
+        msUserID = poMessage.UserID
+        If Not String.IsNullOrEmpty(poMessage.UserName) Then msUsername = poMessage.UserName
+        moRoles = New List(Of String)(poMessage.Roles)
+        For Each loExchange As Messages.MsgLoginResponse2.Exchange In poMessage.Exchanges
+            moExchanges.Add(New UserExchange(loExchange.ExchangeID, CType(loExchange.MarketDataType, MarketDataType)))
+        Next
+    End Sub
+
+    Friend Sub Process2FAResponse(ByVal poMessage As Messages.Msg2FactorAuthentication)
+        moHost.RaiseLoginResponse(Me, LoginResult.TwoFactorAuthentication, "", poMessage)
+    End Sub
+
+    Public Overrides Function ToString() As String
+        Return msUsername
+    End Function
 End Class
 
 Public Class UserExchangeList
-    Public Default ReadOnly Property Item(psExchangeID As String) As UserExchange
+    Implements IEnumerable(Of UserExchange)
+
+    Private ReadOnly moDic As New ConcurrentDictionary(Of String, UserExchange)
+
+    ''' <summary> The exchange, or Nothing when the user may not use it. </summary>
+    Default Public ReadOnly Property Item(ByVal psExchangeID As String) As UserExchange
         Get
-            Throw New NotImplementedException()
+            Dim loExchange As UserExchange = Nothing
+            moDic.TryGetValue(psExchangeID, loExchange)
+            Return loExchange
         End Get
     End Property
+
+    Friend Sub Add(ByVal poExchange As UserExchange)
+        moDic(poExchange.ExchangeID) = poExchange
+    End Sub
+
+    Public Function GetEnumerator() As IEnumerator(Of UserExchange) Implements IEnumerable(Of UserExchange).GetEnumerator
+        Return moDic.Values.GetEnumerator()
+    End Function
+
+    Private Function IEnumerable_GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+        Return moDic.Values.GetEnumerator()
+    End Function
 End Class
 
+''' <summary> An exchange a user may use, and the kind of market data the user takes from it. </summary>
 Public Class UserExchange
-    Public ReadOnly Property MarketDataType As MarketDataType
-        Get
-            Throw New NotImplementedException()
-        End Get
-    End Property
+    Public ReadOnly ExchangeID As String
+    Public ReadOnly MarketDataType As MarketDataType
+
+    Friend Sub New(ByVal psExchangeID As String, ByVal penMarketDataType As MarketDataType)
+        ExchangeID = psExchangeID
+        MarketDataType = penMarketDataType
+    End Sub
 End Class

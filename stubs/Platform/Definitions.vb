@@ -33,6 +33,7 @@ Namespace T4
         NewVersionRequired
         ServerDisconnected
         Disconnected
+        TwoFactorAuthentication
     End Enum
 
     Public Enum ApplicationType

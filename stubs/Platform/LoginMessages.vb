@@ -10,6 +10,9 @@ Namespace T4.Messages
         End Sub
 
         Public Property Firm As String
+        Public Property Username As String
+        Public Property Password As String
+        Public Property NewPassword As String
         Public Property AppName As String
         Public Property AppLicense As String
         Public Property Culture As String
