@@ -79,6 +79,8 @@ Namespace T4.Definitions
     Public Enum AccountStatus
         NotInitialized
         NotAccessible
+        ' An account the platform serves as usual.
+        Active
     End Enum
 
     Public Enum AccountEnabled
