@@ -88,3 +88,24 @@ Public Class ContractFeedEventArgs
         Message = poMessage
     End Sub
 End Class
+
+''' <summary> A market list that has arrived, and the tag given with the request. </summary>
+Public Class MarketListCompleteEventArgs
+    Inherits EventArgs
+    Public ReadOnly Markets As MarketList
+    Public ReadOnly Tag As Object
+
+    Public Sub New(ByVal poMarkets As MarketList, ByVal poTag As Object)
+        Markets = poMarkets
+        Tag = poTag
+    End Sub
+End Class
+
+Public Class ContractDetailsEventArgs
+    Inherits EventArgs
+    Public ReadOnly Contract As Contract
+
+    Public Sub New(ByVal poContract As Contract)
+        Contract = poContract
+    End Sub
+End Class

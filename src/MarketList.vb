@@ -1,24 +1,126 @@
-Public Delegate Sub OnMarketListComplete()
+Imports System.Collections.Concurrent
 
+''' <summary> Called once a requested market list has arrived. </summary>
+Public Delegate Sub OnMarketListComplete(ByVal e As MarketListCompleteEventArgs)
+
+''' <summary>
+''' The markets of one contract, optionally for one expiry and strategy type, filled from the
+''' platform's market-list result. The request is sent once; every caller waiting for it is called
+''' back when the result arrives.
+''' </summary>
 Public Class MarketList
-    Public Sub New(poData As MarketData, psExchangeID As String, psContractID As String, pbIncludeExpired As Boolean)
-        Throw New NotImplementedException()
+    Implements IEnumerable(Of Market)
+
+#Region "Private member variables"
+    Private ReadOnly moData As MarketData
+    Private ReadOnly msExchangeID As String
+    Private ReadOnly msContractID As String
+    Private ReadOnly miExpiryDate As Integer
+    Private ReadOnly menStrategyType As StrategyType?
+    Private ReadOnly mbIncludeExpired As Boolean
+    Private ReadOnly moDic As New ConcurrentDictionary(Of String, Market)
+    Private ReadOnly moWaiting As New List(Of KeyValuePair(Of OnMarketListComplete, Object))
+    Private mbRequested As Boolean = False
+    Private mbComplete As Boolean = False
+#End Region
+
+#Region "Constructor"
+    ''' <summary> All the markets of the contract. </summary>
+    Friend Sub New(ByVal poData As MarketData, ByVal psExchangeID As String, ByVal psContractID As String, ByVal pbIncludeExpired As Boolean)
+        Me.New(poData, psExchangeID, psContractID, 0, Nothing, pbIncludeExpired)
     End Sub
+
+    Friend Sub New(ByVal poData As MarketData, ByVal psExchangeID As String, ByVal psContractID As String, ByVal piExpiryDate As Integer, ByVal penStrategyType As StrategyType?, ByVal pbIncludeExpired As Boolean)
+        moData = poData
+        msExchangeID = psExchangeID
+        msContractID = psContractID
+        miExpiryDate = piExpiryDate
+        menStrategyType = penStrategyType
+        mbIncludeExpired = pbIncludeExpired
+    End Sub
+#End Region
+
+#Region "Public Properties"
+    ''' <summary> True once the platform's list has arrived. </summary>
     Public ReadOnly Property Complete As Boolean
         Get
-            Throw New NotImplementedException()
+            Return mbComplete
         End Get
     End Property
-    Public Sub ProcessFilterMarket(poMarket As Market, pbNew As Boolean)
-        Throw New NotImplementedException()
+
+    Public ReadOnly Property Count As Integer
+        Get
+            Return moDic.Count
+        End Get
+    End Property
+
+    Public Function GetEnumerator() As IEnumerator(Of Market) Implements IEnumerable(Of Market).GetEnumerator
+        Return moDic.Values.GetEnumerator()
+    End Function
+
+    Private Function IEnumerable_GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+        Return moDic.Values.GetEnumerator()
+    End Function
+#End Region
+
+#Region "Request"
+    ''' <summary> Calls back at once when the list is complete; otherwise waits for it, sending the request if nobody has. </summary>
+    Friend Sub GetMarkets(ByVal poCallback As OnMarketListComplete, ByVal poTag As Object)
+        SyncLock moWaiting
+            If Not mbComplete Then
+                moWaiting.Add(New KeyValuePair(Of OnMarketListComplete, Object)(poCallback, poTag))
+                If Not mbRequested Then
+                    Dim loRequest As New Messages.MsgMarketListRequest
+                    loRequest.ExchangeID = msExchangeID
+                    loRequest.ContractID = msContractID
+                    loRequest.ExpiryDate = miExpiryDate
+                    loRequest.StrategyType = menStrategyType
+                    loRequest.IncludeExpired = mbIncludeExpired
+                    mbRequested = moData.RequestMarkets(Me, loRequest)
+                End If
+                Exit Sub
+            End If
+        End SyncLock
+        CallBack(poCallback, poTag)
     End Sub
-    Public Sub ProcessFilterResult(poMarkets As List(Of Market))
-        Throw New NotImplementedException()
+
+    Private Sub CallBack(ByVal poCallback As OnMarketListComplete, ByVal poTag As Object)
+        Try
+            poCallback(New MarketListCompleteEventArgs(Me, poTag))
+        Catch ex As Exception
+            Trace.WriteLine("MarketList::CallBack Error in user callback: " & ex.ToString, "Error")
+        End Try
     End Sub
-    Public Sub GetMarkets(poCallback As OnMarketListComplete, poTag As Object)
-        Throw New NotImplementedException()
+
+    ''' <summary> A request that was not answered before a disconnect is sent again by the next GetMarkets. </summary>
+    Friend Sub DeInitialiseConnectionData()
+        SyncLock moWaiting
+            If Not mbComplete Then mbRequested = False
+        End SyncLock
     End Sub
-    Public Sub DeInitialiseConnectionData()
-        Throw New NotImplementedException()
+#End Region
+
+#Region "Data processing"
+    ''' <summary> Fills the list with the platform's result, marks it complete and calls every waiting caller. </summary>
+    Friend Sub ProcessFilterResult(ByVal poMarkets As List(Of Market))
+        Dim loWaiting As List(Of KeyValuePair(Of OnMarketListComplete, Object))
+        SyncLock moWaiting
+            For Each loMarket As Market In poMarkets
+                moDic(loMarket.MarketID) = loMarket
+            Next
+            mbComplete = True
+            loWaiting = New List(Of KeyValuePair(Of OnMarketListComplete, Object))(moWaiting)
+            moWaiting.Clear()
+        End SyncLock
+        For Each loPair In loWaiting
+            CallBack(loPair.Key, loPair.Value)
+        Next
     End Sub
+
+    ''' <summary> A market whose details arrive after the list was asked for joins it. </summary>
+    Friend Sub ProcessFilterMarket(ByVal poMarket As Market, ByVal pbNew As Boolean)
+        moDic(poMarket.MarketID) = poMarket
+    End Sub
+#End Region
+
 End Class

@@ -1,5 +1,6 @@
-' Stand-in for the maker's messages library: contract details, the contract quote and trade feeds,
-' market details and user-defined strategy (UDS) requests.
+' Stand-in for the maker's messages library: exchange and contract details, the contract quote and
+' trade feeds, market details, market lists, depth, trades, settlements and user-defined strategy
+' (UDS) requests.
 Namespace T4.Messages
 
     Public Class MsgContractDetails2
@@ -128,6 +129,11 @@ Namespace T4.Messages
         Public Property MarketID As String
         Public Property ExpiryDate As Integer
         Public Property StrategyType As StrategyType
+        Public Property ContractType As ContractType
+        Public Property Currency As String
+        ''' <summary> Cash value of one whole price unit. </summary>
+        Public Property PointValue As Decimal
+        Public Property PriceDecimals As Integer
         Public Property Legs As New LegList
 
         Public Class LegList
@@ -183,6 +189,97 @@ Namespace T4.Messages
         Public Property Status As UDSStatus
         Public Property StatusDetail As String
         Public Property MarketRef As String
+    End Class
+
+    Public Class MsgExchangeDetails
+        Inherits Message
+
+        Public Sub New()
+            MyBase.New(MessageType.ExchangeDetails)
+        End Sub
+
+        Public Property ExchangeID As String
+        ''' <summary> True when the exchange takes user-defined strategies. </summary>
+        Public Property UDS As Boolean
+    End Class
+
+    ''' <summary> Asks for the markets of a contract; ExpiryDate 0 and StrategyType Nothing mean all. </summary>
+    Public Class MsgMarketListRequest
+        Inherits Message
+
+        Public Sub New()
+            MyBase.New(MessageType.MarketListRequest)
+        End Sub
+
+        Public Property RequestID As String = Guid.NewGuid().ToString()
+        Public Property ExchangeID As String
+        Public Property ContractID As String
+        Public Property ExpiryDate As Integer
+        Public Property StrategyType As StrategyType?
+        Public Property IncludeExpired As Boolean
+    End Class
+
+    ''' <summary> The markets of a contract: the answer to a request (RequestID), or unasked with no RequestID. </summary>
+    Public Class MsgMarketListResult
+        Inherits Message
+
+        Public Sub New()
+            MyBase.New(MessageType.MarketListResult)
+        End Sub
+
+        Public Property RequestID As String
+        Public Property ExchangeID As String
+        Public Property ContractID As String
+        Public Property IncludeExpired As Boolean
+        Public Property Markets As New List(Of MsgMarketDetails)
+    End Class
+
+    ''' <summary> Buffer and Levels are the library's DepthBuffer and DepthLevels values; Buffer 0 unsubscribes. </summary>
+    Public Class MsgMarketDepthSubscribe
+        Inherits Message
+
+        Public Sub New()
+            MyBase.New(MessageType.MarketDepthSubscribe)
+        End Sub
+
+        Public Property MarketID As String
+        Public Property Buffer As Integer
+        Public Property Levels As Integer
+    End Class
+
+    ''' <summary> The depth prices of a market, best first on each side; it replaces the previous depth. </summary>
+    Public Class MsgMarketDepth
+        Inherits Message
+
+        Public Sub New()
+            MyBase.New(MessageType.Quote)
+        End Sub
+
+        Public Property MarketID As String
+        Public Property Bids As New List(Of Decimal)
+        Public Property Offers As New List(Of Decimal)
+    End Class
+
+    Public Class MsgMarketTrade
+        Inherits Message
+
+        Public Sub New()
+            MyBase.New(MessageType.Trade)
+        End Sub
+
+        Public Property MarketID As String
+        Public Property Price As Decimal
+    End Class
+
+    Public Class MsgMarketSettlement
+        Inherits Message
+
+        Public Sub New()
+            MyBase.New(MessageType.MarketSettlement)
+        End Sub
+
+        Public Property MarketID As String
+        Public Property Price As Decimal
     End Class
 
 End Namespace
