@@ -34,7 +34,8 @@ Namespace T4.Messages
         End Class
     End Class
 
-    ''' <summary> Several MsgContractDetails2 in one message. </summary>
+    ''' <summary> Several MsgContractDetails2 in one message; an object on the wire, not an array, so that it keeps its $type. </summary>
+    <Newtonsoft.Json.JsonObject>
     Public Class MsgContractDetailsMulti
         Inherits MessageArray
 
