@@ -70,8 +70,11 @@ Public Class UserList
         If goSwitchTrace.TraceInfo Then Trace.WriteLine(String.Format("UserList::ProcessUserSettings [{0}] {1}={2}", loMessage.UserID, loMessage.Name, loMessage.Value), "T4API")
     End Sub
 
+    ''' <summary> Raised with the platform's answer to a change-password request, for the change-password form. </summary>
+    Friend Event ChangePasswordResponse(ByVal poMessage As Messages.MsgChangePasswordResponse)
+
     Friend Sub ProcessChangePasswordResponse(ByVal poMessage As Messages.Message)
-        Throw New NotImplementedException()
+        RaiseEvent ChangePasswordResponse(DirectCast(poMessage, Messages.MsgChangePasswordResponse))
     End Sub
 #End Region
 

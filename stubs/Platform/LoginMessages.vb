@@ -129,6 +129,30 @@ Namespace T4.Messages
         Public Property MarketID As String
     End Class
 
+    Public Class MsgChangePassword
+        Inherits Message
+
+        Public Sub New()
+            MyBase.New(MessageType.ChangePassword)
+        End Sub
+
+        Public Property UserID As String
+        Public Property Password As String
+        Public Property NewPassword As String
+    End Class
+
+    Public Class MsgChangePasswordResponse
+        Inherits Message
+
+        Public Sub New()
+            MyBase.New(MessageType.ChangePasswordResponse)
+        End Sub
+
+        Public Property UserID As String
+        Public Property Success As Boolean
+        Public Property Text As String
+    End Class
+
     ''' <summary> Built by the receiver when its connection drops; never sent. </summary>
     Public Class MsgDisconnecting
         Inherits Message
