@@ -110,6 +110,7 @@ Public Class APIConfiguration
         End If
 
         mdServerDate = jsonResp.UTCDate.ToLocalTime
+        msURL = jsonResp.URL
 
         ' NewVersion must be present in the JSON or this throws. The log flags are fixed
         ' values and are not read from the response.

@@ -1,6 +1,8 @@
 ''' <summary> The answer of the server-configuration web service, read by APIConfiguration. </summary>
 Public Class GetServersResponse
     Public Property Message As String
+    ''' <summary> The firm's base URL, which relative version URLs are read against. </summary>
+    Public Property URL As String
     Public Property UTCDate As Date
     Public Property NewVersion As NewVersionInfo
     Public Property Connections As List(Of ServerConnection)

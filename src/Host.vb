@@ -272,7 +272,7 @@ Public Class Host
             Tracing.ErrorTrace("Host::GenerateLoginMessage  Error: " & ex.ToString)
         End Try
 
-        GetClientIPAndMacAddress(loMsg)
+        If Environment.OSVersion.Platform = PlatformID.Unix Then GetClientIPAndMacAddressLinux(loMsg) Else GetClientIPAndMacAddress(loMsg)
 
         Return loMsg
     End Function
@@ -458,7 +458,7 @@ Public Class Host
             EnterLock("Host::ProcessDisconnected")
 
             ' Listeners are told before the account, market data and monitor state is torn down.
-            RaiseLoginResponse(MasterUser, LoginResult.ServerDisconnected)
+            RaiseLoginResponse(MasterUser, LoginResult.ServerDisconnected, CStr(poMessage.TagData.Tag("Reason")))
 
             Dim loCon As HostConnection = DirectCast(poMessage.TagData.Tag("HostConnection"), HostConnection)
             ' Each connection mode clears only the data it supplied. RepertoireTT carries
@@ -1146,7 +1146,7 @@ Public Class Host
             If CInt(loTimer.StopMilliseconds) > 5000 Then
                 'Something is going wrong here
                 Trace.WriteLine(String.Format("Host::EnterLock Thread [{0}, {1}] Tag [{2}] unable to obtain lock after {3}ms.{6}Lock owner: {4} {7}{6}My stack: {5}",
-                                              Thread.CurrentThread.GetHashCode.ToString, Thread.CurrentThread.Name, psTag, (CInt(loTimer.StopMilliseconds) + 1000), lsOwner, "", Environment.NewLine, Me.msLockOwnerTag), "Error")
+                                              Thread.CurrentThread.GetHashCode.ToString, Thread.CurrentThread.Name, psTag, (CInt(loTimer.StopMilliseconds) + 1000), lsOwner, Environment.StackTrace, Environment.NewLine, Me.msLockOwnerTag), "Error")
             Else
                 Trace.WriteLine(String.Format("Host::EnterLock Thread [{0}, {1}] Tag [{2}] unable to obtain lock after {3}ms.{5}Lock owner: {4}",
                                               Thread.CurrentThread.GetHashCode.ToString, Thread.CurrentThread.Name, psTag, (CInt(loTimer.StopMilliseconds) + 1000), lsOwner, Environment.NewLine), "Warning")

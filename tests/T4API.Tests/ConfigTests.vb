@@ -4,7 +4,7 @@ Imports Xunit
 ''' <summary> APIConfiguration read from the configuration service's JSON and from the XML section. </summary>
 Public Class ConfigTests
 
-    Private Const msJson As String = "{""Message"":"""",""UTCDate"":""2026-12-15T00:00:00Z""," &
+    Private Const msJson As String = "{""Message"":"""",""URL"":""http://127.0.0.1:18080"",""UTCDate"":""2026-12-15T00:00:00Z""," &
         """NewVersion"":{""Version"":""4.8.1"",""MinVersion"":""4.0.0"",""URL"":""/download"",""UpgradeURL"":""/upgrade""}," &
         """Connections"":[{""HostAddress"":""127.0.0.1:10001"",""Type"":""Main"",""Timer"":5000,""MaxPendingHeartbeats"":3,""InternetProvider"":""Level3""}," &
         "{""HostAddress"":""127.0.0.1:10002"",""Type"":""Main"",""Timer"":5000,""MaxPendingHeartbeats"":3,""InternetProvider"":""ATT""}]}"
@@ -17,6 +17,7 @@ Public Class ConfigTests
         Assert.Equal(3, loConfig.Connections.First().MaxPendingHeartbeats)
         Assert.Equal("4.8.1", loConfig.NewVerion("Version"))
         Assert.Equal("/upgrade", loConfig.NewVerion("UpgradeURL"))
+        Assert.Equal("http://127.0.0.1:18080", loConfig.URL)
         Assert.Equal(0, loConfig.ChartDataConnections.Count)
     End Sub
 

@@ -61,11 +61,16 @@ Public Class LoginTests
             Dim loHost As Host = loPlatform.Login()
             Try
                 Dim loResults As New Concurrent.ConcurrentQueue(Of LoginResult)
-                AddHandler loHost.LoginResponse, Sub(e) loResults.Enqueue(e.Result)
+                Dim lsReason As String = Nothing
+                AddHandler loHost.LoginResponse, Sub(e)
+                                                     If e.Result = LoginResult.ServerDisconnected Then lsReason = e.Text
+                                                     loResults.Enqueue(e.Result)
+                                                 End Sub
                 loPlatform.DropConnection()
                 Assert.True(TestPlatform.WaitUntil(Function() loResults.Count >= 2, 10000))
                 Assert.Equal({LoginResult.ServerDisconnected, LoginResult.Success}, loResults.Take(2).ToArray())
                 Assert.Equal(2, loPlatform.LoginCount)
+                Assert.False(String.IsNullOrEmpty(lsReason))
             Finally
                 loHost.Dispose()
             End Try
