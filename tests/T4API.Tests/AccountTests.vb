@@ -11,6 +11,12 @@ Public Class AccountTests
         Return poPlatform.Login()
     End Function
 
+    ''' <summary> Bundles a market of CME and its currency's rate with the next login. </summary>
+    Private Shared Sub AddMarket(ByVal poPlatform As TestPlatform, ByVal psMarketID As String, ByVal psCurrency As String, ByVal pdecRateToUSD As Decimal, Optional ByVal penType As ContractType = ContractType.FUTURE, Optional ByVal pdecPointValue As Decimal = 1)
+        poPlatform.LoginResponse.Messages.Add(New Messages.MsgAccountCurrency With {.Currency = psCurrency, .RateToUSD = pdecRateToUSD})
+        poPlatform.LoginResponse.Messages.Add(New Messages.MsgMarketDetails With {.ExchangeID = "CME", .ContractID = "ES", .MarketID = psMarketID, .ContractType = penType, .Currency = psCurrency, .PointValue = pdecPointValue, .PriceDecimals = 2})
+    End Sub
+
     Private Shared Function Subscriptions(ByVal poPlatform As TestPlatform) As List(Of Messages.MsgAccountSubscribe)
         Return poPlatform.Received.OfType(Of Messages.MsgAccountSubscribe)().ToList()
     End Function
@@ -18,6 +24,7 @@ Public Class AccountTests
     <Fact>
     Public Sub SubscribeCallbackRunsAfterSync()
         Using loPlatform As New TestPlatform
+            AddMarket(loPlatform, "M1", "USD", 1D)
             Dim loHost As Host = LoginWith(loPlatform, "A1")
             Try
                 Dim loAccount As Account = loHost.Accounts("A1")
@@ -30,7 +37,8 @@ Public Class AccountTests
 
                 loPlatform.Send(New Messages.MsgAccountDetails With {.AccountID = "A1", .Account = "1001", .AccountName = "Main"})
                 loPlatform.Send(New Messages.MsgAccountUpdate3 With {.AccountID = "A1", .Status = AccountStatus.Active, .Balance = 10000})
-                Assert.True(TestPlatform.WaitUntil(Function() loAccount.Balance = 10000D))
+                loPlatform.Send(New Messages.MsgAccountPosition2 With {.AccountID = "A1", .MarketID = "M1", .Buys = 2, .AverageOpen = 100})
+                Assert.True(TestPlatform.WaitUntil(Function() loAccount.Positions.Contains("M1") AndAlso loAccount.Positions("M1").Net = 2))
                 Assert.Null(loComplete)
                 Assert.Equal("1001", loAccount.AccountNumber)
 
@@ -39,6 +47,33 @@ Public Class AccountTests
                 Assert.Same(loAccount, loComplete.Account)
                 Assert.True(loComplete.Account.Complete)
                 Assert.Equal(10000D, loComplete.Account.Balance)
+            Finally
+                loHost.Dispose()
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DepthUpdatesUPLInUSDAndBinaryLongAddsOnlyGains()
+        Using loPlatform As New TestPlatform
+            AddMarket(loPlatform, "M1", "EUR", 1.5D, ContractType.FUTURE, 50)
+            AddMarket(loPlatform, "M2", "USD", 1D, ContractType.Binary)
+            Dim loHost As Host = LoginWith(loPlatform, "A1")
+            Try
+                Dim loAccount As Account = loHost.Accounts("A1")
+                loAccount.Subscribe()
+                loPlatform.Send(New Messages.MsgAccountUpdate3 With {.AccountID = "A1", .Status = AccountStatus.Active, .Balance = 10000, .RPL = -200, .Margin = 3000})
+                loPlatform.Send(New Messages.MsgAccountPosition2 With {.AccountID = "A1", .MarketID = "M1", .Buys = 3, .Sells = 1, .AverageOpen = 100})
+                loPlatform.Send(New Messages.MsgAccountPosition2 With {.AccountID = "A1", .MarketID = "M2", .Buys = 1, .AverageOpen = 60})
+                loPlatform.Send(New Messages.MsgAccountSync With {.AccountID = "A1"})
+                Dim loDepth = loPlatform.WaitFor(Of Messages.MsgMarketDepthSubscribe)(Function(m) m.MarketID = "M1")
+                Assert.Equal({DepthBuffer.Small, DepthLevels.Level1}, {CType(loDepth.Buffer, DepthBuffer), CType(loDepth.Levels, DepthLevels)})
+
+                loPlatform.Send(New Messages.MsgMarketDepth With {.MarketID = "M2", .Bids = {40D}.ToList()})
+                loPlatform.Send(New Messages.MsgMarketDepth With {.MarketID = "M1", .Bids = {101D}.ToList(), .Offers = {101.25D}.ToList()})
+                Assert.True(TestPlatform.WaitUntil(Function() loAccount.Positions("M1").UPL <> 0 AndAlso loAccount.Positions("M2").UPL <> 0))
+                ' M1: (101 - 100) * 2 * 50 = 100 EUR = 150 USD; the binary long's loss of 20 is left out.
+                Assert.Equal({100D, -20D, 150D, 6950D}, {loAccount.Positions("M1").UPL, loAccount.Positions("M2").UPL, loAccount.UPL, loAccount.AvailableCash})
             Finally
                 loHost.Dispose()
             End Try
@@ -123,11 +158,15 @@ Public Class AccountTests
 
                 Dim loAccount As Account = loHost.Accounts("A1")
                 Dim loResponse As OrderMarginInquiryResponseEventArgs = Nothing
+                Dim loNotify As AccountNotifyEventArgs = Nothing
                 AddHandler loAccount.OrderMarginInquiryResponse, Sub(e) loResponse = e
+                AddHandler loAccount.AccountNotify, Sub(e) loNotify = e
                 loPlatform.Send(New Messages.MsgOrderMarginInquiryResponse With {.AccountID = "X", .Margin = 1})
                 loPlatform.Send(New Messages.MsgOrderMarginInquiryResponse With {.AccountID = "A1", .MarginInquiryRequestID = "R1", .Margin = 250})
-                Assert.True(TestPlatform.WaitUntil(Function() loResponse IsNot Nothing))
+                loPlatform.Send(New Messages.MsgAccountNotify With {.AccountID = "A1", .Text = "Margin call", .Important = True})
+                Assert.True(TestPlatform.WaitUntil(Function() loResponse IsNot Nothing AndAlso loNotify IsNot Nothing))
                 Assert.Equal(250D, loResponse.Response.Margin)
+                Assert.Equal({"Margin call", "True"}, {loNotify.Text, loNotify.Important.ToString()})
             Finally
                 loHost.Dispose()
             End Try
