@@ -42,6 +42,7 @@ Public Enum DriverMode
     SDTrader
 End Enum
 
+''' <summary> What a chart-data request asks for: the trades, or one bar per market and trade date built from them. </summary>
 Public Enum ChartDataType
     Trades
     Bars
