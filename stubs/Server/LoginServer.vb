@@ -9,8 +9,10 @@ Imports T4.Messages
 Public Class LoginServer
 
     Private ReadOnly moListener As TcpListener
+    Private ReadOnly msServerVersion As String
 
-    Public Sub New(ByVal piPort As Integer)
+    Public Sub New(ByVal piPort As Integer, ByVal psServerVersion As String)
+        msServerVersion = psServerVersion
         moListener = New TcpListener(IPAddress.Loopback, piPort)
         moListener.Start()
         Dim loThread As New Threading.Thread(AddressOf Listen) With {.IsBackground = True}
@@ -37,7 +39,7 @@ Public Class LoginServer
                         Dim loLogin As MsgLogin = DirectCast(loMessage, MsgLogin)
                         Console.WriteLine("Login for firm {0}, application {1}: application licence {2} refused", loLogin.Firm, loLogin.AppName, loLogin.AppLicense)
                         MessageFrame.WriteMessage(loStream, New MsgLoginResponse2 With {
-                            .Result = T4.LoginResult.InvalidAppLicense,
+                            .Result = T4.LoginResult.InvalidAppLicense, .ServerVersion = msServerVersion,
                             .Text = "The application licence was refused: this server accepts no application licence."})
                     End If
                 Loop

@@ -12,7 +12,7 @@ Module Program
         Dim liChartDataPort As Integer = CInt(loSettings("ChartDataPort"))
 
         Dim loConfiguration As New ConfigurationService(liConfigPort, liLoginPort, liChartDataPort, loSettings)
-        Dim loLogin As New LoginServer(liLoginPort)
+        Dim loLogin As New LoginServer(liLoginPort, loSettings("ServerVersion"))
         Dim loChartData As New ChartDataService(liChartDataPort, IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Trades.csv"))
 
         Console.WriteLine("Configuration service on http://127.0.0.1:{0}/, login server on 127.0.0.1:{1}, chart-data service on http://127.0.0.1:{2}/", liConfigPort, liLoginPort, liChartDataPort)
