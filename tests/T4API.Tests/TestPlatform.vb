@@ -17,6 +17,8 @@ Friend Class TestPlatform
 
     Public ReadOnly LoginResponse As New Messages.MsgLoginResponse2 With {.Result = LoginResult.Success, .UserID = "U1", .UserName = "trader", .ServerVersion = "4.7.0"}
     Public MinVersion As String = "0.0.1"
+    ''' <summary> The chart-data server that the configuration answer names (ChartDataTests serve it). </summary>
+    Public Const ChartDataAddress As String = "http://127.0.0.1:18082"
 
     Private ReadOnly moHttp As New HttpListener
     Private ReadOnly moTcp As New TcpListener(IPAddress.Loopback, 0)
@@ -98,7 +100,8 @@ Friend Class TestPlatform
                     .Message = "", .UTCDate = Date.UtcNow,
                     .NewVersion = New GetServersResponse.NewVersionInfo With {.Version = "4.7.0", .MinVersion = MinVersion, .UpgradeURL = "/upgrade"},
                     .Connections = New List(Of GetServersResponse.ServerConnection) From {New GetServersResponse.ServerConnection With {
-                        .HostAddress = "127.0.0.1:" & CType(moTcp.LocalEndpoint, IPEndPoint).Port, .Type = "Main", .Timer = 1000, .MaxPendingHeartbeats = 3, .InternetProvider = "Level3"}}}
+                        .HostAddress = "127.0.0.1:" & CType(moTcp.LocalEndpoint, IPEndPoint).Port, .Type = "Main", .Timer = 1000, .MaxPendingHeartbeats = 3, .InternetProvider = "Level3"}},
+                    .ChartDataConnections = New List(Of GetServersResponse.ServerConnection) From {New GetServersResponse.ServerConnection With {.HostAddress = ChartDataAddress}}}
                 Dim laBody As Byte() = Text.Encoding.UTF8.GetBytes(JsonConvert.SerializeObject(loAnswer))
                 loContext.Response.OutputStream.Write(laBody, 0, laBody.Length)
                 loContext.Response.Close()
