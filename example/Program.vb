@@ -7,17 +7,25 @@ Module Program
     Private menFirstResult As LoginResult
 
     Function Main(ByVal pasArgs As String()) As Integer
-        If pasArgs.Length < 3 Then
-            Console.WriteLine("Usage: Example <firm> <username> <password> [licence-guid]")
-            Return 2
-        End If
-        Dim lsLicence As String = If(pasArgs.Length > 3, pasArgs(3), Guid.Empty.ToString())
-
-        Using loHost As New Host(APIServerType.Prod, "Example 1.0", lsLicence, pasArgs(0), pasArgs(1), pasArgs(2))
+        Dim loHost As Host
+        If pasArgs.Length >= 1 AndAlso pasArgs(0) = "--login-form" Then
+            ' The interactive login form; it subscribes to the accounts itself.
+            loHost = Host.Login(APIServerType.Prod, "Example 1.0", If(pasArgs.Length > 1, pasArgs(1), Guid.Empty.ToString()), True)
+            If loHost Is Nothing Then Return 1
+        ElseIf pasArgs.Length >= 3 Then
+            loHost = New Host(APIServerType.Prod, "Example 1.0", If(pasArgs.Length > 3, pasArgs(3), Guid.Empty.ToString()), pasArgs(0), pasArgs(1), pasArgs(2))
             AddHandler loHost.LoginResponse, AddressOf OnLoginResponse
             moFirstResponse.WaitOne()
-            If menFirstResult <> LoginResult.Success Then Return 1
+            If menFirstResult <> LoginResult.Success Then
+                loHost.Dispose()
+                Return 1
+            End If
+        Else
+            Console.WriteLine("Usage: Example <firm> <username> <password> [licence-guid]" & Environment.NewLine & "       Example --login-form [licence-guid]")
+            Return 2
+        End If
 
+        Using loHost
             Console.WriteLine("Accounts:")
             For Each loAccount As Account In loHost.Accounts
                 Console.WriteLine("  {0} {1}", loAccount.AccountNumber, loAccount.Description)
