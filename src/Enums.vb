@@ -25,8 +25,10 @@ Public Enum TimeType
     FillOrKill
 End Enum
 
+''' <summary> Sent, AwaitingExchangeResponse and Working are the states of a working order. </summary>
 Public Enum OrderStatus
     NotSet
+    ''' <summary> Submitted by this client; the platform has not answered yet. </summary>
     Sent
     AwaitingExchangeResponse
     Working

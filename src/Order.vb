@@ -807,126 +807,460 @@ Public Class OrderRevisionBatch
 
 End Class
 
+''' <summary>
+''' One order of an account in a market: either submitted by this client (CreateSubmit) or made
+''' known by the platform's full update. The platform's updates change it; requests to revise or
+''' pull it are recorded here until the platform answers.
+''' </summary>
 Public Class Order
+
+#Region "Fields"
+    Private ReadOnly moAccount As Account
+    Private ReadOnly moMarket As Market
+    Private msUniqueID As String
+    Private mdSubmitTime As Date
+    Private mdTime As Date
+    Private mdTradeDate As Date
+    Private menBuySell As BuySell
+    Private menPriceType As PriceType
+    Private menTimeType As TimeType
+    Private menStatus As OrderStatus
+    Private msStatusDetail As String
+    Private miCurrentVolume As Integer
+    Private miWorkingVolume As Integer
+    Private miTotalFillVolume As Integer
+    Private miMaxVolume As Integer
+    Private mdecCurrentLimitPrice As Decimal?
+    Private mdecCurrentStopPrice As Decimal?
+    Private mdecTrailPrice As Decimal?
+    Private miCurrentMaxShow As Integer
+    Private menActivationType As ActivationType
+    Private moActivationData As ActivationData
+    Private msTag As String
+    Private msExecutingLoginID As String
+    Private msUserID As String
+    Private msUsername As String
+    Private ReadOnly moTrades As New TradeList
+    Private ReadOnly moTradeLegs As New TradeLegList
+    Private ReadOnly moHistory As New List(Of OrderHistory)
+    Private mdecClientLatency As Decimal
+    Private mdecServerLatency As Decimal
+
+    ' A submission, revision or pull this client sent and the platform has not answered yet.
+    Private mbRequestPending As Boolean
+    ' Set by CreateSubmit, cleared by the platform's first answer, which adds the performance entry.
+    Private mbAwaitingFirstAnswer As Boolean
+    Private moRevision As Messages.MsgOrderRevision2.Order
+    Private msPullUsername As String
+#End Region
+
+#Region "Constructors"
+    ''' <summary> An order that the platform reports and this account did not know. </summary>
     Friend Sub New(poAccount As Account, poMarket As Market, poMessage As Messages.MsgOrderUpdateD)
-        Throw New NotImplementedException()
+        moAccount = poAccount
+        moMarket = poMarket
+        msUniqueID = poMessage.UniqueID
+        mdSubmitTime = poMessage.SubmitTime
+        ' Fills already in the first update are history: no trade events are raised for them.
+        ApplyUpdate(poMessage, New List(Of Trade), New List(Of TradeLeg))
     End Sub
+
+    ''' <summary> A new order of this client; CreateSubmit fills it. </summary>
     Friend Sub New(poAccount As Account, poMarket As Market)
-        Throw New NotImplementedException()
+        moAccount = poAccount
+        moMarket = poMarket
     End Sub
+#End Region
+
+#Region "Properties"
     Public ReadOnly Property UniqueID As String
         Get
-            Throw New NotImplementedException()
+            Return msUniqueID
         End Get
     End Property
+
     Public ReadOnly Property Account As Account
         Get
-            Throw New NotImplementedException()
+            Return moAccount
         End Get
     End Property
+
     Public ReadOnly Property Market As Market
         Get
-            Throw New NotImplementedException()
+            Return moMarket
         End Get
     End Property
+
     Public ReadOnly Property SubmitTime As Date
         Get
-            Throw New NotImplementedException()
+            Return mdSubmitTime
         End Get
     End Property
+
+    ''' <summary> The time of the last change: the submission, or the platform's latest update. </summary>
     Public ReadOnly Property Time As Date
         Get
-            Throw New NotImplementedException()
+            Return mdTime
         End Get
     End Property
+
     Public ReadOnly Property TradeDate As Date
         Get
-            Throw New NotImplementedException()
+            Return mdTradeDate
         End Get
     End Property
+
+    ''' <summary> True from submission until the order is finished or rejected. </summary>
     Public ReadOnly Property IsWorking As Boolean
         Get
-            Throw New NotImplementedException()
+            Select Case menStatus
+                Case OrderStatus.Sent, OrderStatus.AwaitingExchangeResponse, OrderStatus.Working
+                    Return True
+                Case Else
+                    Return False
+            End Select
         End Get
     End Property
+
+    Public ReadOnly Property Status As OrderStatus
+        Get
+            Return menStatus
+        End Get
+    End Property
+
+    ''' <summary> The platform's text for the status, such as the reason of a rejection. </summary>
+    Public ReadOnly Property StatusDetail As String
+        Get
+            Return msStatusDetail
+        End Get
+    End Property
+
     Public ReadOnly Property BuySell As BuySell
         Get
-            Throw New NotImplementedException()
+            Return menBuySell
         End Get
     End Property
-    Public ReadOnly Property ExecutingLoginID As String
+
+    Public ReadOnly Property PriceType As PriceType
         Get
-            Throw New NotImplementedException()
+            Return menPriceType
         End Get
     End Property
+
+    Public ReadOnly Property TimeType As TimeType
+        Get
+            Return menTimeType
+        End Get
+    End Property
+
+    Public ReadOnly Property CurrentVolume As Integer
+        Get
+            Return miCurrentVolume
+        End Get
+    End Property
+
+    Public ReadOnly Property WorkingVolume As Integer
+        Get
+            Return miWorkingVolume
+        End Get
+    End Property
+
+    Public ReadOnly Property TotalFillVolume As Integer
+        Get
+            Return miTotalFillVolume
+        End Get
+    End Property
+
+    Public ReadOnly Property CurrentLimitPrice As Decimal?
+        Get
+            Return mdecCurrentLimitPrice
+        End Get
+    End Property
+
     Public ReadOnly Property CurrentStopPrice As Decimal?
         Get
-            Throw New NotImplementedException()
+            Return mdecCurrentStopPrice
         End Get
     End Property
+
     Public ReadOnly Property TrailPrice As Decimal?
         Get
-            Throw New NotImplementedException()
+            Return mdecTrailPrice
         End Get
     End Property
-    Public ReadOnly Property ActivationData As ActivationData
-        Get
-            Throw New NotImplementedException()
-        End Get
-    End Property
-    Public ReadOnly Property ActivationType As ActivationType
-        Get
-            Throw New NotImplementedException()
-        End Get
-    End Property
+
     Public ReadOnly Property CurrentMaxShow As Integer
         Get
-            Throw New NotImplementedException()
+            Return miCurrentMaxShow
         End Get
     End Property
+
+    Public ReadOnly Property ActivationType As ActivationType
+        Get
+            Return menActivationType
+        End Get
+    End Property
+
+    Public ReadOnly Property ActivationData As ActivationData
+        Get
+            Return moActivationData
+        End Get
+    End Property
+
+    Public ReadOnly Property Tag As String
+        Get
+            Return msTag
+        End Get
+    End Property
+
+    Public ReadOnly Property ExecutingLoginID As String
+        Get
+            Return msExecutingLoginID
+        End Get
+    End Property
+
+    ''' <summary> The order's fills, oldest first; a fill's Index is its place in this list. </summary>
+    Public ReadOnly Property Trades As TradeList
+        Get
+            Return moTrades
+        End Get
+    End Property
+
+    ''' <summary> The leg fills of a strategy order, oldest first, indexed like Trades. </summary>
+    Public ReadOnly Property TradeLegs As TradeLegList
+        Get
+            Return moTradeLegs
+        End Get
+    End Property
+
+    ''' <summary> A copy of the order's history entries, oldest first. </summary>
+    Public ReadOnly Property History As List(Of OrderHistory)
+        Get
+            Return New List(Of OrderHistory)(moHistory)
+        End Get
+    End Property
+
+    ''' <summary> Milliseconds from this client's submission to the platform's first answer (0 until then). </summary>
+    Public ReadOnly Property ClientLatency As Decimal
+        Get
+            Return mdecClientLatency
+        End Get
+    End Property
+
+    ''' <summary> Milliseconds the platform and the exchange took, as the platform reports it. </summary>
+    Public ReadOnly Property ServerLatency As Decimal
+        Get
+            Return mdecServerLatency
+        End Get
+    End Property
+#End Region
+
+#Region "Requests"
     Friend Sub CreateSubmit(poMarket As Market, poAccount As Account, penBuySell As BuySell, penPriceType As PriceType, penTimeType As TimeType, piVolume As Integer, poLimitPrice As Decimal?, poStopPrice As Decimal?, psTag As String, poTrailPrice As Decimal?, penActivationType As ActivationType, poActivationData As ActivationData, piMaxShow As Integer, poUser As User, piMaxVolume As Integer, pbPrimaryUser As Boolean)
-        Throw New NotImplementedException()
+        CreateSubmit(poMarket, poAccount, penBuySell, penPriceType, penTimeType, piVolume, poLimitPrice, poStopPrice, psTag, poTrailPrice, penActivationType, poActivationData, piMaxShow, poUser.Username, piMaxVolume, pbPrimaryUser)
+        msUserID = poUser.UserID
     End Sub
+
+    ''' <summary>
+    ''' Takes the submission's values. Market and Account are those of the constructor; the primary
+    ''' user flag travels in the message header.
+    ''' </summary>
     Friend Sub CreateSubmit(poMarket As Market, poAccount As Account, penBuySell As BuySell, penPriceType As PriceType, penTimeType As TimeType, piVolume As Integer, poLimitPrice As Decimal?, poStopPrice As Decimal?, psTag As String, poTrailPrice As Decimal?, penActivationType As ActivationType, poActivationData As ActivationData, piMaxShow As Integer, psUsername As String, piMaxVolume As Integer, pbPrimaryUser As Boolean)
-        Throw New NotImplementedException()
+        msUniqueID = Guid.NewGuid().ToString().ToUpper()
+        mdSubmitTime = HighResolutionDateTime.Now
+        mdTime = mdSubmitTime
+        menBuySell = penBuySell
+        menPriceType = penPriceType
+        menTimeType = penTimeType
+        miCurrentVolume = piVolume
+        miWorkingVolume = piVolume
+        mdecCurrentLimitPrice = poLimitPrice
+        mdecCurrentStopPrice = poStopPrice
+        msTag = psTag
+        mdecTrailPrice = poTrailPrice
+        menActivationType = penActivationType
+        moActivationData = poActivationData
+        miCurrentMaxShow = piMaxShow
+        msUsername = psUsername
+        miMaxVolume = piMaxVolume
+        menStatus = OrderStatus.Sent
+        mbRequestPending = True
+        mbAwaitingFirstAnswer = True
     End Sub
+
+    ''' <summary> Adds this order to the message; ActivationType.Unknown keeps the order's own activation type. </summary>
     Friend Sub AddSubmissionOrder(poMessage As Messages.MsgOrderSubmission2, penActivationType As ActivationType)
-        Throw New NotImplementedException()
+        poMessage.Orders.Add(New Messages.MsgOrderSubmission2.Order With {
+            .UniqueID = msUniqueID, .UserID = msUserID, .Username = msUsername,
+            .BuySell = menBuySell, .PriceType = menPriceType, .TimeType = menTimeType, .Volume = miCurrentVolume,
+            .LimitPrice = mdecCurrentLimitPrice, .StopPrice = mdecCurrentStopPrice, .TrailPrice = mdecTrailPrice,
+            .MaxShow = miCurrentMaxShow, .MaxVolume = miMaxVolume,
+            .ActivationType = If(penActivationType = ActivationType.Unknown, menActivationType, penActivationType),
+            .ActivationDetails = ToInvariant(moActivationData), .Tag = msTag})
     End Sub
+
     Friend Function CreatePull(poUser As User) As Boolean
-        Throw New NotImplementedException()
+        Return CreatePull(poUser.Username)
     End Function
+
+    ''' <summary> False, and nothing recorded, when the order is not working or a request is still pending. </summary>
     Friend Function CreatePull(psUsername As String) As Boolean
-        Throw New NotImplementedException()
+        If Not IsWorking OrElse mbRequestPending Then Return False
+        msPullUsername = psUsername
+        mbRequestPending = True
+        Return True
     End Function
+
     Friend Sub AddPullOrder(poMessage As Messages.MsgOrderPull2)
-        Throw New NotImplementedException()
+        poMessage.Orders.Add(New Messages.MsgOrderPull2.Order With {.UniqueID = msUniqueID, .Username = msPullUsername})
     End Sub
+
     Friend Function CreateRevise(piVolume As Integer, poLimitPrice As Decimal?, poStopPrice As Decimal?, poTrailPrice As Decimal?, poActivationData As ActivationData, piMaxShow As Integer, poUser As User) As Boolean
-        Throw New NotImplementedException()
+        Return CreateRevise(piVolume, poLimitPrice, poStopPrice, poTrailPrice, poActivationData, piMaxShow, poUser.Username)
     End Function
+
+    ''' <summary>
+    ''' False, and nothing recorded, when the order is not working or a request is still pending. The
+    ''' order keeps its current values until the platform answers.
+    ''' </summary>
     Friend Function CreateRevise(piVolume As Integer, poLimitPrice As Decimal?, poStopPrice As Decimal?, poTrailPrice As Decimal?, poActivationData As ActivationData, piMaxShow As Integer, psUsername As String) As Boolean
-        Throw New NotImplementedException()
+        If Not IsWorking OrElse mbRequestPending Then Return False
+        moRevision = New Messages.MsgOrderRevision2.Order With {
+            .UniqueID = msUniqueID, .Username = psUsername, .Volume = piVolume,
+            .LimitPrice = poLimitPrice, .StopPrice = poStopPrice, .TrailPrice = poTrailPrice,
+            .MaxShow = piMaxShow, .ActivationDetails = ToInvariant(poActivationData)}
+        mbRequestPending = True
+        Return True
     End Function
+
     Friend Sub AddRevisionOrder(poMessage As Messages.MsgOrderRevision2)
-        Throw New NotImplementedException()
+        poMessage.Orders.Add(moRevision)
     End Sub
-    Friend Sub ProcessOrderUpdate(poUpdate As Messages.MsgOrderUpdateBaseD, poPerformance As Messages.MsgOrderPerformance3)
-        Throw New NotImplementedException()
-    End Sub
-    Friend Sub ProcessOrderFailed(poUpdate As Messages.MsgOrderUpdateBaseD, poPerformance As Messages.MsgOrderPerformance3)
-        Throw New NotImplementedException()
-    End Sub
-    Friend Sub ProcessOrderStatus(poUpdate As Messages.MsgOrderUpdateBaseD, poPerformance As Messages.MsgOrderPerformance3)
-        Throw New NotImplementedException()
-    End Sub
-    Friend Sub ProcessOrderTrade(poUpdate As Messages.MsgOrderUpdateBaseD, poPerformance As Messages.MsgOrderPerformance3)
-        Throw New NotImplementedException()
-    End Sub
-    Friend Sub ProcessOrderTradeLeg(poUpdate As Messages.MsgOrderUpdateBaseD, poPerformance As Messages.MsgOrderPerformance3)
-        Throw New NotImplementedException()
-    End Sub
-    Friend Function ProcessOrderPerformance(poMessage As Messages.MsgOrderPerformance3, poOrder As Messages.MsgOrderPerformance3.Order) As Boolean
-        Throw New NotImplementedException()
+
+    Private Shared Function ToInvariant(poData As ActivationData) As String
+        If poData Is Nothing Then Return Nothing
+        Return API.ActivationData.ToInvariant(poData)
     End Function
+#End Region
+
+#Region "Platform updates"
+    ''' <summary> The full state of the order; new fills and leg fills raise OrderTrade and OrderTradeLeg. </summary>
+    Friend Sub ProcessOrderUpdate(poUpdate As Messages.MsgOrderUpdateBaseD, poPerformance As Messages.MsgOrderPerformance3)
+        Answered(poPerformance)
+        mbRequestPending = False
+        Dim loTrades As New List(Of Trade)
+        Dim loTradeLegs As New List(Of TradeLeg)
+        ApplyUpdate(DirectCast(poUpdate, Messages.MsgOrderUpdateD), loTrades, loTradeLegs)
+        moAccount.RaiseOrderTrade(Me, loTrades, False)
+        moAccount.RaiseOrderTradeLeg(Me, loTradeLegs, False)
+    End Sub
+
+    Friend Sub ProcessOrderFailed(poUpdate As Messages.MsgOrderUpdateBaseD, poPerformance As Messages.MsgOrderPerformance3)
+        Answered(poPerformance)
+        mbRequestPending = False
+        Dim loFailed As Messages.MsgOrderUpdateFailedD = DirectCast(poUpdate, Messages.MsgOrderUpdateFailedD)
+        mdTime = loFailed.Time
+        menStatus = CType(loFailed.Status, OrderStatus)
+        msStatusDetail = loFailed.StatusDetail
+        Trace.WriteLine(String.Format("Order::ProcessOrderFailed [{0}] {1}", msUniqueID, msStatusDetail), "T4API")
+    End Sub
+
+    Friend Sub ProcessOrderStatus(poUpdate As Messages.MsgOrderUpdateBaseD, poPerformance As Messages.MsgOrderPerformance3)
+        Answered(poPerformance)
+        mbRequestPending = False
+        Dim loStatus As Messages.MsgOrderUpdateStatusD = DirectCast(poUpdate, Messages.MsgOrderUpdateStatusD)
+        mdTime = loStatus.Time
+        menStatus = CType(loStatus.Status, OrderStatus)
+        msStatusDetail = loStatus.StatusDetail
+        miCurrentVolume = loStatus.CurrentVolume
+        miWorkingVolume = loStatus.WorkingVolume
+        mdecCurrentLimitPrice = loStatus.CurrentLimitPrice
+        mdecCurrentStopPrice = loStatus.CurrentStopPrice
+        mdecTrailPrice = loStatus.TrailPrice
+        miCurrentMaxShow = loStatus.CurrentMaxShow
+    End Sub
+
+    ''' <summary> A fill does not answer a pending revision or pull. </summary>
+    Friend Sub ProcessOrderTrade(poUpdate As Messages.MsgOrderUpdateBaseD, poPerformance As Messages.MsgOrderPerformance3)
+        Answered(poPerformance)
+        Dim loFill As Messages.MsgOrderUpdateTradeD = DirectCast(poUpdate, Messages.MsgOrderUpdateTradeD)
+        mdTime = loFill.Time
+        menStatus = CType(loFill.Status, OrderStatus)
+        miWorkingVolume = loFill.WorkingVolume
+        miTotalFillVolume = loFill.TotalFillVolume
+        Dim loTrade As New Trade(Me, moTrades.Count, moMarket, loFill.Trade)
+        moTrades.Add(loTrade)
+        moAccount.RaiseOrderTrade(Me, loTrade, False)
+    End Sub
+
+    Friend Sub ProcessOrderTradeLeg(poUpdate As Messages.MsgOrderUpdateBaseD, poPerformance As Messages.MsgOrderPerformance3)
+        Answered(poPerformance)
+        Dim loFill As Messages.MsgOrderUpdateTradeLegD = DirectCast(poUpdate, Messages.MsgOrderUpdateTradeLegD)
+        mdTime = loFill.Time
+        Dim loTradeLeg As TradeLeg = NewTradeLeg(loFill.TradeLeg)
+        moTradeLegs.Add(loTradeLeg)
+        moAccount.RaiseOrderTradeLeg(Me, loTradeLeg, False)
+    End Sub
+
+    ''' <summary> True only when the platform's values differ from the order's. </summary>
+    Friend Function ProcessOrderPerformance(poMessage As Messages.MsgOrderPerformance3, poOrder As Messages.MsgOrderPerformance3.Order) As Boolean
+        If poOrder.ServerLatency = mdecServerLatency Then Return False
+        mdecServerLatency = poOrder.ServerLatency
+        Return True
+    End Function
+
+    ''' <summary> The platform's first answer to an order this client submitted adds its latency to the performance message. </summary>
+    Private Sub Answered(poPerformance As Messages.MsgOrderPerformance3)
+        If Not mbAwaitingFirstAnswer Then Return
+        mbAwaitingFirstAnswer = False
+        mdecClientLatency = CDec((HighResolutionDateTime.Now - mdSubmitTime).TotalMilliseconds)
+        poPerformance.Orders.Add(New Messages.MsgOrderPerformance3.Order With {.UniqueID = msUniqueID, .ClientLatency = mdecClientLatency})
+    End Sub
+
+    ''' <summary>
+    ''' Copies the full state. The message lists every fill, leg fill and history entry so far, so
+    ''' those past the ones the order holds are new; they are added to poTrades and poTradeLegs.
+    ''' </summary>
+    Private Sub ApplyUpdate(poUpdate As Messages.MsgOrderUpdateD, poTrades As List(Of Trade), poTradeLegs As List(Of TradeLeg))
+        mdTime = poUpdate.Time
+        mdTradeDate = poUpdate.TradeDate
+        menBuySell = CType(poUpdate.BuySell, BuySell)
+        menPriceType = CType(poUpdate.PriceType, PriceType)
+        menTimeType = CType(poUpdate.TimeType, TimeType)
+        menStatus = CType(poUpdate.Status, OrderStatus)
+        msStatusDetail = poUpdate.StatusDetail
+        miCurrentVolume = poUpdate.CurrentVolume
+        miWorkingVolume = poUpdate.WorkingVolume
+        miTotalFillVolume = poUpdate.TotalFillVolume
+        mdecCurrentLimitPrice = poUpdate.CurrentLimitPrice
+        mdecCurrentStopPrice = poUpdate.CurrentStopPrice
+        mdecTrailPrice = poUpdate.TrailPrice
+        miCurrentMaxShow = poUpdate.CurrentMaxShow
+        menActivationType = poUpdate.ActivationType
+        moActivationData = API.ActivationData.FromInvariant(poUpdate.ActivationDetails)
+        msTag = poUpdate.Tag
+        msExecutingLoginID = poUpdate.ExecutingLoginID
+
+        For liIndex As Integer = moHistory.Count To poUpdate.History.Count - 1
+            moHistory.Add(New OrderHistory(poUpdate.History(liIndex)))
+        Next
+        For liIndex As Integer = moTrades.Count To poUpdate.Trades.Count - 1
+            Dim loTrade As New Trade(Me, liIndex, moMarket, poUpdate.Trades(liIndex))
+            moTrades.Add(loTrade)
+            poTrades.Add(loTrade)
+        Next
+        For liIndex As Integer = moTradeLegs.Count To poUpdate.TradeLegs.Count - 1
+            Dim loTradeLeg As TradeLeg = NewTradeLeg(poUpdate.TradeLegs(liIndex))
+            moTradeLegs.Add(loTradeLeg)
+            poTradeLegs.Add(loTradeLeg)
+        Next
+    End Sub
+
+    ''' <summary> The leg is looked up by the fill's LegIndex in the market's legs (Nothing when absent). </summary>
+    Private Function NewTradeLeg(poTradeLeg As Messages.MsgOrderUpdateD.TradeLeg) As TradeLeg
+        Dim loLeg As Market.LegItem = moMarket.Legs.Find(Function(poItem) poItem.LegIndex = poTradeLeg.LegIndex)
+        Return New TradeLeg(Me, moTradeLegs.Count, loLeg, poTradeLeg)
+    End Function
+#End Region
+
 End Class

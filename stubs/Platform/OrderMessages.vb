@@ -30,6 +30,21 @@ Namespace T4.Messages
 
         Public Class Order
             Public Property UniqueID As String
+            Public Property UserID As String
+            Public Property Username As String
+            ''' <summary> The API's BuySell, PriceType and TimeType as numbers. </summary>
+            Public Property BuySell As Integer
+            Public Property PriceType As Integer
+            Public Property TimeType As Integer
+            Public Property Volume As Integer
+            Public Property LimitPrice As Decimal?
+            Public Property StopPrice As Decimal?
+            Public Property TrailPrice As Decimal?
+            Public Property MaxShow As Integer
+            Public Property MaxVolume As Integer
+            Public Property ActivationType As ActivationType
+            Public Property ActivationDetails As String
+            Public Property Tag As String
         End Class
     End Class
 
@@ -56,6 +71,13 @@ Namespace T4.Messages
 
         Public Class Order
             Public Property UniqueID As String
+            Public Property Username As String
+            Public Property Volume As Integer
+            Public Property LimitPrice As Decimal?
+            Public Property StopPrice As Decimal?
+            Public Property TrailPrice As Decimal?
+            Public Property MaxShow As Integer
+            Public Property ActivationDetails As String
         End Class
     End Class
 
@@ -81,6 +103,7 @@ Namespace T4.Messages
 
         Public Class Order
             Public Property UniqueID As String
+            Public Property Username As String
         End Class
     End Class
 
@@ -117,6 +140,31 @@ Namespace T4.Messages
             MyBase.New(MessageType.OrderUpdate)
         End Sub
 
+        Public Property Time As Date
+        Public Property TradeDate As Date
+        Public Property SubmitTime As Date
+        ''' <summary> The API's BuySell, PriceType, TimeType and OrderStatus as numbers. </summary>
+        Public Property BuySell As Integer
+        Public Property PriceType As Integer
+        Public Property TimeType As Integer
+        Public Property Status As Integer
+        Public Property StatusDetail As String
+        Public Property CurrentVolume As Integer
+        Public Property WorkingVolume As Integer
+        Public Property TotalFillVolume As Integer
+        Public Property CurrentLimitPrice As Decimal?
+        Public Property CurrentStopPrice As Decimal?
+        Public Property TrailPrice As Decimal?
+        Public Property CurrentMaxShow As Integer
+        Public Property ActivationType As ActivationType
+        Public Property ActivationDetails As String
+        Public Property Tag As String
+        Public Property ExecutingLoginID As String
+        ''' <summary> All fills, leg fills and history entries of the order so far, oldest first. </summary>
+        Public Property Trades As New List(Of Trade)
+        Public Property TradeLegs As New List(Of TradeLeg)
+        Public Property History As New List(Of MsgOrderHistoryItem2)
+
         Public Class Trade
             Public Property Volume As Integer
             Public Property Price As Decimal
@@ -143,6 +191,65 @@ Namespace T4.Messages
             Public Property TradeDate As Date
             Public Property SequenceOrder As Integer
         End Class
+    End Class
+
+    ''' <summary> The platform refused a submission, revision or pull. </summary>
+    Public Class MsgOrderUpdateFailedD
+        Inherits MsgOrderUpdateBaseD
+
+        Public Sub New()
+            MyBase.New(MessageType.OrderUpdateFailed)
+        End Sub
+
+        Public Property Time As Date
+        Public Property Status As Integer
+        Public Property StatusDetail As String
+    End Class
+
+    ''' <summary> A change of an order's status, volumes or prices. </summary>
+    Public Class MsgOrderUpdateStatusD
+        Inherits MsgOrderUpdateBaseD
+
+        Public Sub New()
+            MyBase.New(MessageType.OrderUpdateStatus)
+        End Sub
+
+        Public Property Time As Date
+        Public Property Status As Integer
+        Public Property StatusDetail As String
+        Public Property CurrentVolume As Integer
+        Public Property WorkingVolume As Integer
+        Public Property CurrentLimitPrice As Decimal?
+        Public Property CurrentStopPrice As Decimal?
+        Public Property TrailPrice As Decimal?
+        Public Property CurrentMaxShow As Integer
+    End Class
+
+    ''' <summary> One fill of an order, with the order's status and volumes after it. </summary>
+    Public Class MsgOrderUpdateTradeD
+        Inherits MsgOrderUpdateBaseD
+
+        Public Sub New()
+            MyBase.New(MessageType.OrderUpdateTrade)
+        End Sub
+
+        Public Property Time As Date
+        Public Property Status As Integer
+        Public Property WorkingVolume As Integer
+        Public Property TotalFillVolume As Integer
+        Public Property Trade As MsgOrderUpdateD.Trade
+    End Class
+
+    ''' <summary> One leg fill of a strategy order. </summary>
+    Public Class MsgOrderUpdateTradeLegD
+        Inherits MsgOrderUpdateBaseD
+
+        Public Sub New()
+            MyBase.New(MessageType.OrderUpdateTradeLeg)
+        End Sub
+
+        Public Property Time As Date
+        Public Property TradeLeg As MsgOrderUpdateD.TradeLeg
     End Class
 
     ''' <summary> One entry of an order's history. </summary>
@@ -213,6 +320,10 @@ Namespace T4.Messages
 
         Public Class Order
             Public Property UniqueID As String
+            ''' <summary> Milliseconds from the client's submission to the platform's first answer, measured by the client. </summary>
+            Public Property ClientLatency As Decimal
+            ''' <summary> Milliseconds the platform and the exchange took for the order, reported by the platform. </summary>
+            Public Property ServerLatency As Decimal
         End Class
     End Class
 
