@@ -10,6 +10,9 @@ Namespace T4.Messages
         End Sub
 
         Public Property Firm As String
+        Public Property Username As String
+        Public Property Password As String
+        Public Property NewPassword As String
         Public Property AppName As String
         Public Property AppLicense As String
         Public Property Culture As String
@@ -124,6 +127,30 @@ Namespace T4.Messages
         Public Property Important As Boolean
         Public Property ExchangeID As String
         Public Property MarketID As String
+    End Class
+
+    Public Class MsgChangePassword
+        Inherits Message
+
+        Public Sub New()
+            MyBase.New(MessageType.ChangePassword)
+        End Sub
+
+        Public Property UserID As String
+        Public Property Password As String
+        Public Property NewPassword As String
+    End Class
+
+    Public Class MsgChangePasswordResponse
+        Inherits Message
+
+        Public Sub New()
+            MyBase.New(MessageType.ChangePasswordResponse)
+        End Sub
+
+        Public Property UserID As String
+        Public Property Success As Boolean
+        Public Property Text As String
     End Class
 
     ''' <summary> Built by the receiver when its connection drops; never sent. </summary>
