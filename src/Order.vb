@@ -503,7 +503,7 @@ Public Class OrderPullBatch
 
             ' Send off remaining partial messages
             For Each loMsg As Messages.MsgOrderPull2 In loGroupMap.Values
-                Host.SendMessage(loMsg, False)
+                If loMsg.Count > 0 Then Host.SendMessage(loMsg, False)
             Next
 
             ' Raise account updates
@@ -739,7 +739,7 @@ Public Class OrderRevisionBatch
 
             ' Send off remaining partial messages
             For Each loMsg As Messages.MsgOrderRevision2 In loGroupMap.Values
-                Host.SendMessage(loMsg, False)
+                If loMsg.Count > 0 Then Host.SendMessage(loMsg, False)
             Next
 
             ' Raise account updates

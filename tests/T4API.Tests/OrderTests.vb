@@ -125,8 +125,8 @@ Public Class OrderTests
         Dim loMessage = moPlatform.WaitFor(Of M.MsgOrderSubmission2)()
         Assert.Equal(OrderLink.OneCancelsOther, loMessage.OrderLink)
         ' A leading Contingent order goes as Immediate for this submission and stays Contingent itself.
-        Assert.Equal({ActivationType.Immediate, ActivationType.Contingent}, loMessage.Orders.Select(Function(x) x.ActivationType))
-        Assert.Equal({ActivationType.Contingent, ActivationType.Unknown}, loOrders.Select(Function(o) o.ActivationType))
+        Assert.Equal("Immediate Contingent", String.Join(" ", loMessage.Orders.Select(Function(x) x.ActivationType)))
+        Assert.Equal("Contingent Unknown", String.Join(" ", loOrders.Select(Function(o) o.ActivationType)))
     End Sub
 
     <Fact>
