@@ -81,6 +81,36 @@ Public Class AccountTests
     End Sub
 
     <Fact>
+    Public Sub DayChangeRemovesFinishedOrdersOfItsMarketOnly()
+        Using loPlatform As New TestPlatform
+            AddMarket(loPlatform, "M1", "USD", 1D)
+            AddMarket(loPlatform, "M2", "USD", 1D)
+            Dim loHost As Host = LoginWith(loPlatform, "A1")
+            Try
+                Dim loAccount As Account = loHost.Accounts("A1")
+                Dim loRemoved As New Concurrent.ConcurrentQueue(Of String)
+                AddHandler loAccount.OrderRemoved, Sub(e) loRemoved.Enqueue(String.Join(",", e.Orders.Select(Function(o) o.UniqueID)))
+                For Each loOrder In {({"M1", "F1", OrderStatus.Finished}), ({"M1", "W1", OrderStatus.Working}), ({"M2", "F2", OrderStatus.Finished})}
+                    Dim loUpdate As New Messages.MsgOrderUpdateMultiD With {.AccountID = "A1", .MarketID = loOrder(0)}
+                    loUpdate.List.Add(New Messages.MsgOrderUpdateD With {.UniqueID = loOrder(1), .Status = loOrder(2), .TradeDate = Date.Today})
+                    loPlatform.Send(loUpdate)
+                Next
+                Assert.True(TestPlatform.WaitUntil(Function() loAccount.Orders.Contains("F2")))
+
+                ' An order of the new trade date stays, unless the day change carries no date.
+                loPlatform.Send(New Messages.MsgAccountDayChange With {.AccountID = "A1", .MarketID = "M1", .TradeDate = Date.Today})
+                loPlatform.Send(New Messages.MsgAccountDayChange With {.AccountID = "A1", .MarketID = "M1", .TradeDate = Date.Today.AddDays(1)})
+                loPlatform.Send(New Messages.MsgAccountDayChange With {.AccountID = "A1", .MarketID = "M2"})
+                Assert.True(TestPlatform.WaitUntil(Function() loRemoved.Count = 2))
+                Assert.Equal({"F1", "F2"}, loRemoved.ToArray())
+                Assert.True(loAccount.Orders.Contains("W1"))
+            Finally
+                loHost.Dispose()
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub NotAccessibleStopsEventsAndDetailsResubscribe()
         Using loPlatform As New TestPlatform
             Dim loHost As Host = LoginWith(loPlatform, "A1")
