@@ -209,7 +209,13 @@ Friend Class HostConnection
         Dim loTimer As Timer = Interlocked.Exchange(moHeartbeat, Nothing)
         If loTimer IsNot Nothing Then loTimer.Dispose()
         Dim loClient As TcpClient = Interlocked.Exchange(moClient, Nothing)
-        If loClient IsNot Nothing Then loClient.Close()
+        If loClient Is Nothing Then Return
+        ' Shutdown wakes the reading thread, which a Close alone may leave blocked.
+        Try
+            loClient.Client.Shutdown(SocketShutdown.Both)
+        Catch ex As SocketException
+        End Try
+        loClient.Close()
     End Sub
 #End Region
 

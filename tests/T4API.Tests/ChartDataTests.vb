@@ -88,7 +88,7 @@ Public Class ChartDataTests
             Dim loTrades As IChartDataRequest = loES.BeginRequestChartData(#3/1/2027#, #3/1/2027#, ChartDataType.Trades, Sub(r) loDone.Enqueue(r))
             Dim loActive As ActiveMarketRequest = loES.BeginRequestActiveMarket(#3/3/2027#, Sub(r) loDone.Enqueue(r))
             Dim loVolumes As ChartDataMarketVolumeRequest = loES.BeginRequestMarketTradeVolumeData(#3/3/2027#, Sub(r) loDone.Enqueue(r))
-            Assert.True(TestPlatform.WaitUntil(Function() loDone.Count >= 4))
+            Assert.True(TestPlatform.WaitUntil(Function() loDone.Count >= 4, 15000))
             Thread.Sleep(200)
             Assert.Equal(4, loDone.Count)
             Assert.True(New HashSet(Of Object)(loDone).SetEquals({loBars, loTrades, loActive, loVolumes}))

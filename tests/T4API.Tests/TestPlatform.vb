@@ -80,6 +80,7 @@ Friend Class TestPlatform
     End Sub
 
     Public Sub DropConnection()
+        moClient.Client.Shutdown(SocketShutdown.Both)
         moClient.Close()
     End Sub
 
