@@ -32,13 +32,6 @@ Friend Class Performance
         End Get
     End Property
 
-    ''' <summary> The number of subscribed accounts. </summary>
-    Public ReadOnly Property AccountCount As Integer
-        Get
-            Return miAccountCount
-        End Get
-    End Property
-
     Public Sub IncrementAccountUpdates()
         Interlocked.Increment(mlAccountUpdates)
     End Sub
@@ -64,7 +57,7 @@ Friend Class Performance
     End Sub
 
     Public Sub Dispose()
-        Trace.WriteLine(String.Format("Performance::Dispose AccountUpdates: {0}, OrderUpdates: {1}, MarginResponses: {2}, MarketUpdates: {3}",
-                                      AccountUpdates, OrderUpdates, AccountMarginResponseUpdates, MarketUpdates), "T4API")
+        Trace.WriteLine(String.Format("Performance::Dispose AccountUpdates: {0}, OrderUpdates: {1}, MarginResponses: {2}, MarketUpdates: {3}, Subscribed accounts: {4}",
+                                      AccountUpdates, OrderUpdates, AccountMarginResponseUpdates, MarketUpdates, miAccountCount), "T4API")
     End Sub
 End Class
