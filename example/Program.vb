@@ -15,8 +15,9 @@ Module Program
         ElseIf pasArgs.Length >= 3 Then
             loHost = New Host(APIServerType.Prod, "Example 1.0", If(pasArgs.Length > 3, pasArgs(3), Guid.Empty.ToString()), pasArgs(0), pasArgs(1), pasArgs(2))
             AddHandler loHost.LoginResponse, AddressOf OnLoginResponse
-            moFirstResponse.WaitOne()
-            If menFirstResult <> LoginResult.Success Then
+            Dim lbAnswered As Boolean = moFirstResponse.WaitOne(30000)
+            If Not lbAnswered Then Console.WriteLine("No login response within 30 seconds.")
+            If Not lbAnswered OrElse menFirstResult <> LoginResult.Success Then
                 loHost.Dispose()
                 Return 1
             End If

@@ -28,10 +28,6 @@ Public Class AccountList
         End Get
     End Property
 
-    Public Function Contains(ByVal psAccountID As String) As Boolean
-        Return moDic.ContainsKey(psAccountID)
-    End Function
-
     Public ReadOnly Property Count As Integer
         Get
             Return moDic.Count
@@ -73,8 +69,17 @@ Public Class AccountList
 #End Region
 
 #Region "Messages"
-    ''' <summary> Hands an account message to the account it names by AccountID. </summary>
+    ''' <summary> Hands an account message to the account it names by AccountID, under the Host lock that the order batches also take. </summary>
     Friend Sub Message(ByVal poMessage As Messages.Message)
+        moHost.EnterLock("AccountList::Message")
+        Try
+            ProcessMessage(poMessage)
+        Finally
+            moHost.ExitLock("AccountList::Message")
+        End Try
+    End Sub
+
+    Private Sub ProcessMessage(ByVal poMessage As Messages.Message)
         Select Case poMessage.MessageType
             Case Messages.MessageType.AccountDetails
                 Dim loMsg As Messages.MsgAccountDetails = DirectCast(poMessage, Messages.MsgAccountDetails)

@@ -5,7 +5,7 @@ Public Class CurrencyList
     Private ReadOnly moDic As New ConcurrentDictionary(Of String, Currency)
 
     Friend Sub ProcessAccountCurrency(ByVal poMessage As Messages.MsgAccountCurrency)
-        moDic(poMessage.Currency) = New Currency(poMessage.Currency, poMessage.RateToUSD)
+        moDic(poMessage.Currency) = New Currency(poMessage.RateToUSD)
     End Sub
 
     ''' <summary> The currency, or Nothing when the platform has sent no rate for it. </summary>
@@ -17,12 +17,10 @@ Public Class CurrencyList
 End Class
 
 Public Class Currency
-    Public ReadOnly Code As String
     ''' <summary> US dollars per one unit of the currency. </summary>
     Public ReadOnly RateToUSD As Decimal
 
-    Friend Sub New(ByVal psCode As String, ByVal pdecRateToUSD As Decimal)
-        Code = psCode
+    Friend Sub New(ByVal pdecRateToUSD As Decimal)
         RateToUSD = pdecRateToUSD
     End Sub
 

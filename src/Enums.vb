@@ -52,7 +52,6 @@ End Enum
 
 Public Enum MarketDataType
     RealTime
-    Delayed
     EMINI
 End Enum
 

@@ -152,6 +152,10 @@ Friend Class HostConnection
                 Dim loClient As New TcpClient With {.NoDelay = True}
                 loClient.Connect(laParts(0), Integer.Parse(laParts(1)))
                 moClient = loClient
+                If mbStopping Then
+                    CloseSocket("Stopped")
+                    Return False
+                End If
                 moStream = loClient.GetStream()
                 moServer = loServer
                 msDisconnectReason = Nothing

@@ -22,7 +22,7 @@ Public Class MarketData
     Private ReadOnly moHost As Host
     Private ReadOnly moExchanges As New ExchangeList
     Private ReadOnly moMarkets As New ConcurrentDictionary(Of String, Market)
-    Private ReadOnly moListRequests As New ConcurrentDictionary(Of String, MarketList)
+    Private ReadOnly moListRequests As New ConcurrentDictionary(Of String, KeyValuePair(Of MarketList, Messages.MsgMarketListRequest))
     Private ReadOnly moUDSRequests As New ConcurrentDictionary(Of String, CreateUDS)
 #End Region
 
@@ -55,6 +55,9 @@ Public Class MarketData
         Next
         For Each loMarket As Market In moMarkets.Values
             loMarket.CheckSubscription()
+        Next
+        For Each loRequest In moListRequests.Values
+            moHost.SendMessage(loRequest.Value)
         Next
     End Sub
 
@@ -101,13 +104,11 @@ Public Class MarketData
 #End Region
 
 #Region "Requests"
-    ''' <summary> Sends the list's market request; the answer with the same RequestID fills the list. </summary>
-    Friend Function RequestMarkets(ByVal poList As MarketList, ByVal poRequest As Messages.MsgMarketListRequest) As Boolean
-        moListRequests(poRequest.RequestID) = poList
-        If moHost.SendMessage(poRequest) Then Return True
-        moListRequests.TryRemove(poRequest.RequestID, Nothing)
-        Return False
-    End Function
+    ''' <summary> Sends the list's market request and keeps it, sending it again after each login, until the answer with its RequestID fills the list. </summary>
+    Friend Sub RequestMarkets(ByVal poList As MarketList, ByVal poRequest As Messages.MsgMarketListRequest)
+        moListRequests(poRequest.RequestID) = New KeyValuePair(Of MarketList, Messages.MsgMarketListRequest)(poList, poRequest)
+        moHost.SendMessage(poRequest)
+    End Sub
 
     ''' <summary> Sends the strategy's details and keeps it until the answer with its RequestID. </summary>
     Friend Function SendUDS(ByVal poUDS As CreateUDS) As Boolean
@@ -210,9 +211,9 @@ Public Class MarketData
         For Each loDetails As Messages.MsgMarketDetails In poMessage.Markets
             loMarkets.Add(UpdateMarket(loDetails, False))
         Next
-        Dim loList As MarketList = Nothing
-        If poMessage.RequestID IsNot Nothing AndAlso moListRequests.TryRemove(poMessage.RequestID, loList) Then
-            loList.ProcessFilterResult(loMarkets)
+        Dim loRequest As KeyValuePair(Of MarketList, Messages.MsgMarketListRequest) = Nothing
+        If poMessage.RequestID IsNot Nothing AndAlso moListRequests.TryRemove(poMessage.RequestID, loRequest) Then
+            loRequest.Key.ProcessFilterResult(loMarkets)
         Else
             Dim loContract As Contract = GetContract(poMessage.ExchangeID, poMessage.ContractID)
             If loContract IsNot Nothing Then loContract.ProcessFilterMarket(loMarkets, poMessage.IncludeExpired)
@@ -234,12 +235,6 @@ Public Class ExchangeList
             Dim loExchange As Exchange = Nothing
             moDic.TryGetValue(psExchangeID, loExchange)
             Return loExchange
-        End Get
-    End Property
-
-    Public ReadOnly Property Count As Integer
-        Get
-            Return moDic.Count
         End Get
     End Property
 

@@ -20,7 +20,7 @@ Public Class MarketList
     Private ReadOnly mbIncludeExpired As Boolean
     Private ReadOnly moDic As New ConcurrentDictionary(Of String, Market)
     Private ReadOnly moWaiting As New List(Of KeyValuePair(Of OnMarketListComplete, Object))
-    Private mbRequested As Boolean = False
+    Private moRequest As Messages.MsgMarketListRequest
     Private mbComplete As Boolean = False
 #End Region
 
@@ -69,14 +69,14 @@ Public Class MarketList
         SyncLock moWaiting
             If Not mbComplete Then
                 moWaiting.Add(New KeyValuePair(Of OnMarketListComplete, Object)(poCallback, poTag))
-                If Not mbRequested Then
-                    Dim loRequest As New Messages.MsgMarketListRequest
-                    loRequest.ExchangeID = msExchangeID
-                    loRequest.ContractID = msContractID
-                    loRequest.ExpiryDate = miExpiryDate
-                    loRequest.StrategyType = menStrategyType
-                    loRequest.IncludeExpired = mbIncludeExpired
-                    mbRequested = moData.RequestMarkets(Me, loRequest)
+                If moRequest Is Nothing Then
+                    moRequest = New Messages.MsgMarketListRequest
+                    moRequest.ExchangeID = msExchangeID
+                    moRequest.ContractID = msContractID
+                    moRequest.ExpiryDate = miExpiryDate
+                    moRequest.StrategyType = menStrategyType
+                    moRequest.IncludeExpired = mbIncludeExpired
+                    moData.RequestMarkets(Me, moRequest)
                 End If
                 Exit Sub
             End If
@@ -92,11 +92,8 @@ Public Class MarketList
         End Try
     End Sub
 
-    ''' <summary> A request that was not answered before a disconnect is sent again by the next GetMarkets. </summary>
+    ''' <summary> A request not answered before a disconnect stays with MarketData, which sends it again after the login. </summary>
     Friend Sub DeInitialiseConnectionData()
-        SyncLock moWaiting
-            If Not mbComplete Then mbRequested = False
-        End SyncLock
     End Sub
 #End Region
 

@@ -56,9 +56,6 @@ Public Class User
         moHost.RaiseLoginResponse(Me, LoginResult.TwoFactorAuthentication, "", poMessage)
     End Sub
 
-    Public Overrides Function ToString() As String
-        Return msUsername
-    End Function
 End Class
 
 Public Class UserExchangeList

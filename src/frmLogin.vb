@@ -64,12 +64,17 @@ Friend Class frmLogin
         lblStatus.Text = ResourceManager.GetResourceString(Me.GetType, "Logging in...")
         Try
             moHost = New Host(CType(cboServer.SelectedItem, APIServerType), msAppName, msAppLicense, txtFirm.Text, txtUsername.Text, txtPassword.Text)
-            AddHandler moHost.LoginResponse, Sub(poArgs) BeginInvoke(New Action(Of LoginResponseEventArgs)(AddressOf OnLoginResponse), poArgs)
+            AddHandler moHost.LoginResponse, AddressOf OnHostLoginResponse
         Catch ex As Exception
             Trace.WriteLine("frmLogin::btnOK_Click Error: " & ex.ToString, "Error")
             lblStatus.Text = ex.Message
             btnOK.Enabled = True
         End Try
+    End Sub
+
+    ''' <summary> Raised on the Host's receive thread: handled on the form's. </summary>
+    Private Sub OnHostLoginResponse(ByVal e As LoginResponseEventArgs)
+        BeginInvoke(New Action(Of LoginResponseEventArgs)(AddressOf OnLoginResponse), e)
     End Sub
 
     Private Sub OnLoginResponse(ByVal e As LoginResponseEventArgs)
@@ -80,6 +85,7 @@ Friend Class frmLogin
                     loAccount.Subscribe()
                 Next
             End If
+            RemoveHandler moHost.LoginResponse, AddressOf OnHostLoginResponse
             moResult = moHost
             DialogResult = DialogResult.OK
             Close()

@@ -32,12 +32,6 @@ Namespace T4.Connections
             Next
         End Sub
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return moList.Count
-            End Get
-        End Property
-
         Public Function GetEnumerator() As IEnumerator(Of ConnectionServer) Implements IEnumerable(Of ConnectionServer).GetEnumerator
             Return moList.Cast(Of ConnectionServer)().GetEnumerator()
         End Function
@@ -52,7 +46,6 @@ Namespace T4.Connections
             Public ReadOnly Timer As Integer
             Public ReadOnly MaxPendingHeartbeats As Integer
             Public ReadOnly InternetProvider As String
-            Public ReadOnly Application As Application
 
             Public Sub New(ByVal poAttributes As Hashtable, ByVal penApplication As Application)
                 HostAddress = CStr(poAttributes("HostAddress"))
@@ -60,16 +53,11 @@ Namespace T4.Connections
                 Timer = ToInteger(poAttributes("Timer"))
                 MaxPendingHeartbeats = ToInteger(poAttributes("MaxPendingHeartbeats"))
                 InternetProvider = CStr(poAttributes("InternetProvider"))
-                Application = penApplication
             End Sub
 
             Private Shared Function ToInteger(ByVal poValue As Object) As Integer
                 If poValue Is Nothing OrElse CStr(poValue) = "" Then Return 0
                 Return Convert.ToInt32(poValue, Globalization.CultureInfo.InvariantCulture)
-            End Function
-
-            Public Overrides Function ToString() As String
-                Return HostAddress
             End Function
         End Class
 

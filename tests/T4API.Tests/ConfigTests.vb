@@ -18,7 +18,7 @@ Public Class ConfigTests
         Assert.Equal("4.8.1", loConfig.NewVerion("Version"))
         Assert.Equal("/upgrade", loConfig.NewVerion("UpgradeURL"))
         Assert.Equal("http://127.0.0.1:18080", loConfig.URL)
-        Assert.Equal(0, loConfig.ChartDataConnections.Count)
+        Assert.Equal(0, loConfig.ChartDataConnections.Count())
     End Sub
 
     <Fact>

@@ -44,6 +44,11 @@ Public Class FormTests
             Using PlayUser(Fill("txtFirm", "FIRM", "txtUsername", "trader", "txtPassword", "secret"))
                 Dim loHost As Host = Host.Login(APIServerType.Prod, "Tests 1.0", Guid.NewGuid().ToString())
                 Assert.Equal("U1", loHost.MasterUser.UserID)
+                ' The closed form no longer handles the Host's events, so the caller's handlers get them.
+                Dim loResults As New Concurrent.ConcurrentQueue(Of LoginResult)
+                AddHandler loHost.LoginResponse, Sub(e) loResults.Enqueue(e.Result)
+                loPlatform.DropConnection()
+                Assert.True(TestPlatform.WaitUntil(Function() loResults.Contains(LoginResult.Success), 10000))
                 loHost.Dispose()
             End Using
 

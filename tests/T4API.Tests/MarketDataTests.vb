@@ -205,12 +205,17 @@ Public Class MarketDataTests
         Dim loContract As Contract = LoadMarkets()
         loContract.Subscribe(True, True)
         moHost.MarketData.GetMarket("M1").DepthSubscribe(DepthBuffer.Small, DepthLevels.Level1)
+        loContract.GetMarkets(202612, StrategyType.None, Sub(e)
+                                                         End Sub)
         moPlatform.WaitFor(Of M.MsgMarketDepthSubscribe)()
+        Dim lsRequestID As String = moPlatform.WaitFor(Of M.MsgMarketListRequest)().RequestID
         moPlatform.DropConnection()
         Assert.True(TestPlatform.WaitUntil(Function() Sent(Of M.MsgMarketDepthSubscribe)().Length = 2, 10000))
         Assert.Equal(2, moPlatform.LoginCount)
         Assert.Equal(2, Sent(Of M.MsgContractQuoteSubscribe)().Count(Function(x) x.Subscribe))
         Assert.Equal(2, Sent(Of M.MsgContractTradeSubscribe)().Count(Function(x) x.Subscribe))
+        ' A market list still unanswered is asked for again.
+        Assert.Equal({lsRequestID, lsRequestID}, Sent(Of M.MsgMarketListRequest)().Select(Function(x) x.RequestID))
     End Sub
 
 End Class
