@@ -1,7 +1,7 @@
 ' Part of the stand-in server: the server-configuration web service. GET
 ' /Servers/GetServers?firm=F&app=A&server=Prod|Test&username=U answers any firm with the server
 ' list: the stand-in's login server as the one Main connection, its chart-data service as the one
-' chart-data connection, and the version values of App.config.
+' chart-data connection, and the firm URL and version values of App.config.
 Public Class ConfigurationService
     Inherits HttpService
 
@@ -20,6 +20,7 @@ Public Class ConfigurationService
         If Not String.Equals(psPath, "/Servers/GetServers", StringComparison.OrdinalIgnoreCase) Then Return Nothing
         Return New With {
             .Message = "",
+            .URL = moSettings("FirmURL"),
             .UTCDate = Date.UtcNow,
             .NewVersion = New With {
                 .Version = moSettings("Version"),
