@@ -10,12 +10,9 @@ Public Class AccountList
     Private ReadOnly moHost As Host
     Private ReadOnly moDic As New ConcurrentDictionary(Of String, Account)
 
-    ''' <summary> The user whose accounts these are; Nothing for the master user. </summary>
-    Public ReadOnly User As User
-
+    ''' <param name="poUser"> The user whose accounts these are; Host passes Nothing for the master user. </param>
     Friend Sub New(ByVal poHost As Host, ByVal poUser As User)
         moHost = poHost
-        User = poUser
     End Sub
 
 #Region "Accounts"

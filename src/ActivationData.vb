@@ -8,6 +8,7 @@ Public Class ActivationData
     Private Shared ReadOnly moSettings As New JsonSerializerSettings With {.Culture = CultureInfo.InvariantCulture, .DateFormatHandling = DateFormatHandling.IsoDateFormat}
 
     Public Shared Function ToInvariant(ByVal poData As ActivationData) As String
+        If poData Is Nothing Then Return Nothing
         Return JsonConvert.SerializeObject(poData, moSettings)
     End Function
 

@@ -8,8 +8,6 @@ Imports Newtonsoft.Json
 ''' </summary>
 Public Interface IChartDataRequest
     Delegate Sub ChartDataCompleteEventHandler(ByVal poRequest As IChartDataRequest)
-    ReadOnly Property Contract As Contract
-    ReadOnly Property DataType As ChartDataType
     ''' <summary> The trades, oldest first, for ChartDataType.Trades; otherwise Nothing. </summary>
     ReadOnly Property Trades As List(Of ChartTrade)
     ''' <summary> One bar per market and trade date, for ChartDataType.Bars; otherwise Nothing. </summary>
@@ -112,16 +110,6 @@ Public Class ChartDataBatchRequest
         Complete("ChartDataBatchRequest", Sub() moCallback?.Invoke(Me))
     End Sub
 
-    Public ReadOnly Property Contract As Contract Implements IChartDataRequest.Contract
-        Get
-            Return moContract
-        End Get
-    End Property
-    Public ReadOnly Property DataType As ChartDataType Implements IChartDataRequest.DataType
-        Get
-            Return menDataType
-        End Get
-    End Property
     Public ReadOnly Property Trades As List(Of ChartTrade) Implements IChartDataRequest.Trades
         Get
             Return moTrades
@@ -143,21 +131,21 @@ End Class
 Public Class ActiveMarketRequest
     Public Delegate Sub ChartDataCompleteEventHandler(ByVal poRequest As ActiveMarketRequest)
 
-    Public ReadOnly Contract As Contract
-    Public ReadOnly TradeDate As Date
+    Private ReadOnly moContract As Contract
+    Private ReadOnly mdtTradeDate As Date
     Private ReadOnly moCallback As ChartDataCompleteEventHandler
     Private msMarketID As String
     Private moError As Exception
 
     Public Sub New(ByVal poContract As Contract, ByVal pdTradeDate As Date, ByVal poCallback As ChartDataCompleteEventHandler)
-        Contract = poContract
-        TradeDate = pdTradeDate
+        moContract = poContract
+        mdtTradeDate = pdTradeDate
         moCallback = poCallback
     End Sub
 
     Public Sub ProcessRequest(ByVal poState As Object)
         Try
-            msMarketID = ChartDataClient.Request(Of Dictionary(Of String, String))(Contract, "ActiveMarket", "tradedate=" & DateText(TradeDate))("MarketID")
+            msMarketID = ChartDataClient.Request(Of Dictionary(Of String, String))(moContract, "ActiveMarket", "tradedate=" & DateText(mdtTradeDate))("MarketID")
         Catch ex As Exception
             moError = ex
             Failed("ActiveMarketRequest", ex)
@@ -182,21 +170,21 @@ End Class
 Public Class ChartDataMarketVolumeRequest
     Public Delegate Sub ChartDataCompleteEventHandler(ByVal poRequest As ChartDataMarketVolumeRequest)
 
-    Public ReadOnly Contract As Contract
-    Public ReadOnly TradeDate As Date
+    Private ReadOnly moContract As Contract
+    Private ReadOnly mdtTradeDate As Date
     Private ReadOnly moCallback As ChartDataCompleteEventHandler
     Private moVolumes As Dictionary(Of String, Integer)
     Private moError As Exception
 
     Public Sub New(ByVal poContract As Contract, ByVal pdTradeDate As Date, ByVal poCallback As ChartDataCompleteEventHandler)
-        Contract = poContract
-        TradeDate = pdTradeDate
+        moContract = poContract
+        mdtTradeDate = pdTradeDate
         moCallback = poCallback
     End Sub
 
     Public Sub ProcessRequest(ByVal poState As Object)
         Try
-            moVolumes = ChartDataClient.Request(Of Dictionary(Of String, Integer))(Contract, "MarketVolume", "tradedate=" & DateText(TradeDate))
+            moVolumes = ChartDataClient.Request(Of Dictionary(Of String, Integer))(moContract, "MarketVolume", "tradedate=" & DateText(mdtTradeDate))
         Catch ex As Exception
             moError = ex
             Failed("ChartDataMarketVolumeRequest", ex)

@@ -20,9 +20,6 @@ End Enum
 
 Public Enum TimeType
     Normal
-    GoodTillCancelled
-    ImmediateAndCancel
-    FillOrKill
 End Enum
 
 ''' <summary> Sent, AwaitingExchangeResponse and Working are the states of a working order. </summary>

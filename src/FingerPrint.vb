@@ -1,7 +1,5 @@
 Imports System.Management
 Imports System.Net.NetworkInformation
-Imports System.Security.Cryptography
-Imports System.Text
 Imports Microsoft.Win32
 
 ''' <summary>
@@ -26,9 +24,7 @@ Friend Class FingerPrint
             If lsFingerPrint = "" Then
                 Dim lsMachine As String = Environment.MachineName & "|" & String.Join("|",
                     NetworkInterface.GetAllNetworkInterfaces().Select(Function(nic) nic.GetPhysicalAddress().ToString()).OrderBy(Function(s) s))
-                Using loMD5 As MD5 = MD5.Create()
-                    lsFingerPrint = New Guid(loMD5.ComputeHash(Encoding.UTF8.GetBytes(lsMachine))).ToString()
-                End Using
+                lsFingerPrint = Host.HashStringToGuid(lsMachine).ToString()
                 If pbPersist Then
                     Using loKey As RegistryKey = Registry.CurrentUser.CreateSubKey(msRegistryKey)
                         loKey.SetValue(msRegistryValue, lsFingerPrint)

@@ -1064,7 +1064,7 @@ Public Class Host
     ''' <param name="psURL">        URL of the file. </param>
     ''' <param name="pbImportant">  True to trace failures as errors. </param>
     ''' <returns> The server configuration file. </returns>
-    Private Function GetServerConfigFile(ByVal psURL As String, ByVal pbImportant As Boolean) As String
+    Friend Shared Function GetServerConfigFile(ByVal psURL As String, ByVal pbImportant As Boolean) As String
         Dim lsText As String = ""
         Dim loResponse As WebResponse = Nothing
         Dim loStream As IO.Stream = Nothing
@@ -1440,7 +1440,7 @@ Public Class Host
   Private ReadOnly menServer As APIServerType
 #End Region
 
-    Public Function HashStringToGuid(ByVal input As String) As Guid
+    Public Shared Function HashStringToGuid(ByVal input As String) As Guid
         Dim hash As Byte()
 
         Using md5 As MD5 = MD5.Create()

@@ -18,14 +18,11 @@ Public Class Market
         Private ReadOnly moData As MarketData
         Private ReadOnly msMarketID As String
         Public ReadOnly Property LegIndex As Integer
-        ''' <summary> Signed: positive for a bought leg, negative for a sold one. </summary>
-        Public ReadOnly Property Volume As Integer
 
         Friend Sub New(ByVal poData As MarketData, ByVal poLeg As Messages.MsgMarketDetails.Leg)
             moData = poData
             msMarketID = poLeg.MarketID
             LegIndex = poLeg.LegIndex
-            Volume = poLeg.Volume
         End Sub
 
         ''' <summary> The leg's market, or Nothing while its details have not been received. </summary>
@@ -43,7 +40,6 @@ Public Class Market
     Private moLegs As List(Of LegItem)
     Private moDepth As Messages.MsgMarketDepth
     Private moTradePrice As Price?
-    Private moSettlementPrice As Price?
     ' The depth this market was asked for through DepthSubscribe, and the subscription last sent.
     Private menBuffer As DepthBuffer = DepthBuffer.NoSubscription
     Private menLevels As DepthLevels = DepthLevels.Undefined
@@ -89,9 +85,7 @@ Public Class Market
     ''' <summary> The market's contract, or Nothing while its contract details have not been received. </summary>
     Public ReadOnly Property Contract As Contract
         Get
-            Dim loExchange As Exchange = Exchange
-            If loExchange Is Nothing Then Return Nothing
-            Return loExchange.Contracts(moDetails.ContractID)
+            Return moData.GetContract(moDetails.ExchangeID, moDetails.ContractID)
         End Get
     End Property
 
@@ -143,13 +137,6 @@ Public Class Market
     Public ReadOnly Property TradePrice As Price?
         Get
             Return moTradePrice
-        End Get
-    End Property
-
-    ''' <summary> The last settlement price, Nothing before the first settlement. </summary>
-    Public ReadOnly Property SettlementPrice As Price?
-        Get
-            Return moSettlementPrice
         End Get
     End Property
 
@@ -234,7 +221,6 @@ Public Class Market
     End Sub
 
     Friend Sub ProcessSettlement(ByVal poMessage As Messages.MsgMarketSettlement)
-        moSettlementPrice = New Price(poMessage.Price)
         Try
             RaiseEvent MarketSettlement(New MarketSettlementEventArgs(Me))
         Catch ex As Exception

@@ -176,7 +176,7 @@ Public Class MarketData
         End Select
     End Sub
 
-    Private Function GetContract(ByVal psExchangeID As String, ByVal psContractID As String) As Contract
+    Friend Function GetContract(ByVal psExchangeID As String, ByVal psContractID As String) As Contract
         Dim loExchange As Exchange = moExchanges(psExchangeID)
         If loExchange Is Nothing Then Return Nothing
         Return loExchange.Contracts(psContractID)

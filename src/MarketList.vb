@@ -48,12 +48,6 @@ Public Class MarketList
         End Get
     End Property
 
-    Public ReadOnly Property Count As Integer
-        Get
-            Return moDic.Count
-        End Get
-    End Property
-
     Public Function GetEnumerator() As IEnumerator(Of Market) Implements IEnumerable(Of Market).GetEnumerator
         Return moDic.Values.GetEnumerator()
     End Function

@@ -1096,7 +1096,7 @@ Public Class Order
             .LimitPrice = mdecCurrentLimitPrice, .StopPrice = mdecCurrentStopPrice, .TrailPrice = mdecTrailPrice,
             .MaxShow = miCurrentMaxShow, .MaxVolume = miMaxVolume,
             .ActivationType = If(penActivationType = ActivationType.Unknown, menActivationType, penActivationType),
-            .ActivationDetails = ToInvariant(moActivationData), .Tag = msTag})
+            .ActivationDetails = API.ActivationData.ToInvariant(moActivationData), .Tag = msTag})
     End Sub
 
     Friend Function CreatePull(poUser As User) As Boolean
@@ -1128,7 +1128,7 @@ Public Class Order
         moRevision = New Messages.MsgOrderRevision2.Order With {
             .UniqueID = msUniqueID, .Username = psUsername, .Volume = piVolume,
             .LimitPrice = poLimitPrice, .StopPrice = poStopPrice, .TrailPrice = poTrailPrice,
-            .MaxShow = piMaxShow, .ActivationDetails = ToInvariant(poActivationData)}
+            .MaxShow = piMaxShow, .ActivationDetails = API.ActivationData.ToInvariant(poActivationData)}
         mbRequestPending = True
         Return True
     End Function
@@ -1136,11 +1136,6 @@ Public Class Order
     Friend Sub AddRevisionOrder(poMessage As Messages.MsgOrderRevision2)
         poMessage.Orders.Add(moRevision)
     End Sub
-
-    Private Shared Function ToInvariant(poData As ActivationData) As String
-        If poData Is Nothing Then Return Nothing
-        Return API.ActivationData.ToInvariant(poData)
-    End Function
 #End Region
 
 #Region "Platform updates"

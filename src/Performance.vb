@@ -8,30 +8,6 @@ Friend Class Performance
     Private mlMarketUpdates As Long
     Private miAccountCount As Integer
 
-    Public ReadOnly Property AccountUpdates As Long
-        Get
-            Return Interlocked.Read(mlAccountUpdates)
-        End Get
-    End Property
-
-    Public ReadOnly Property OrderUpdates As Long
-        Get
-            Return Interlocked.Read(mlOrderUpdates)
-        End Get
-    End Property
-
-    Public ReadOnly Property AccountMarginResponseUpdates As Long
-        Get
-            Return Interlocked.Read(mlAccountMarginResponseUpdates)
-        End Get
-    End Property
-
-    Public ReadOnly Property MarketUpdates As Long
-        Get
-            Return Interlocked.Read(mlMarketUpdates)
-        End Get
-    End Property
-
     Public Sub IncrementAccountUpdates()
         Interlocked.Increment(mlAccountUpdates)
     End Sub
@@ -58,6 +34,6 @@ Friend Class Performance
 
     Public Sub Dispose()
         Trace.WriteLine(String.Format("Performance::Dispose AccountUpdates: {0}, OrderUpdates: {1}, MarginResponses: {2}, MarketUpdates: {3}, Subscribed accounts: {4}",
-                                      AccountUpdates, OrderUpdates, AccountMarginResponseUpdates, MarketUpdates, miAccountCount), "T4API")
+                                      Interlocked.Read(mlAccountUpdates), Interlocked.Read(mlOrderUpdates), Interlocked.Read(mlAccountMarginResponseUpdates), Interlocked.Read(mlMarketUpdates), miAccountCount), "T4API")
     End Sub
 End Class

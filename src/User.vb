@@ -59,7 +59,6 @@ Public Class User
 End Class
 
 Public Class UserExchangeList
-    Implements IEnumerable(Of UserExchange)
 
     Private ReadOnly moDic As New ConcurrentDictionary(Of String, UserExchange)
 
@@ -75,14 +74,6 @@ Public Class UserExchangeList
     Friend Sub Add(ByVal poExchange As UserExchange)
         moDic(poExchange.ExchangeID) = poExchange
     End Sub
-
-    Public Function GetEnumerator() As IEnumerator(Of UserExchange) Implements IEnumerable(Of UserExchange).GetEnumerator
-        Return moDic.Values.GetEnumerator()
-    End Function
-
-    Private Function IEnumerable_GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-        Return moDic.Values.GetEnumerator()
-    End Function
 End Class
 
 ''' <summary> An exchange a user may use, and the kind of market data the user takes from it. </summary>

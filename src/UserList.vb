@@ -2,7 +2,6 @@ Imports System.Collections.Concurrent
 
 ''' <summary> The users logged in through a Host: the master user first. </summary>
 Public Class UserList
-    Implements IEnumerable(Of User)
 
     Private ReadOnly moHost As Host
     Private moMasterUser As User
@@ -20,14 +19,6 @@ Public Class UserList
             Return loUser
         End Get
     End Property
-
-    Public Function GetEnumerator() As IEnumerator(Of User) Implements IEnumerable(Of User).GetEnumerator
-        Return moUsers.Values.GetEnumerator()
-    End Function
-
-    Private Function IEnumerable_GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-        Return moUsers.Values.GetEnumerator()
-    End Function
 
     ''' <summary> Keeps the master user's credentials for the connection's login. </summary>
     Friend Function CreateMasterUser(ByVal psUsername As String, ByVal psPassword As String, ByVal psNewPassword As String) As User
@@ -65,9 +56,8 @@ Public Class UserList
         moHost.Accounts.Add(loMessage.AccountID, loMessage.Account, loMessage.AccountName, loMessage.DisplayName)
     End Sub
 
+    ''' <summary> The user's settings are not used by the library. </summary>
     Friend Sub ProcessUserSettings(ByVal poMessage As Messages.Message)
-        Dim loMessage = DirectCast(poMessage, Messages.MsgUserSetting)
-        If goSwitchTrace.TraceInfo Then Trace.WriteLine(String.Format("UserList::ProcessUserSettings [{0}] {1}={2}", loMessage.UserID, loMessage.Name, loMessage.Value), "T4API")
     End Sub
 
     ''' <summary> Raised with the platform's answer to a change-password request, for the change-password form. </summary>

@@ -13,10 +13,8 @@ Namespace T4.Connections
 
         ' Read by name through reflection by the library's configuration: keep the name.
         Private moList As New ArrayList
-        Private ReadOnly menApplication As Application
 
         Public Sub New(ByVal penApplication As Application)
-            menApplication = penApplication
         End Sub
 
         ''' <summary> One server per child element, its attributes giving the server's values. </summary>
@@ -42,17 +40,13 @@ Namespace T4.Connections
 
         Public Class ConnectionServer
             Public ReadOnly HostAddress As String
-            Public ReadOnly Type As String
             Public ReadOnly Timer As Integer
             Public ReadOnly MaxPendingHeartbeats As Integer
-            Public ReadOnly InternetProvider As String
 
             Public Sub New(ByVal poAttributes As Hashtable, ByVal penApplication As Application)
                 HostAddress = CStr(poAttributes("HostAddress"))
-                Type = CStr(poAttributes("Type"))
                 Timer = ToInteger(poAttributes("Timer"))
                 MaxPendingHeartbeats = ToInteger(poAttributes("MaxPendingHeartbeats"))
-                InternetProvider = CStr(poAttributes("InternetProvider"))
             End Sub
 
             Private Shared Function ToInteger(ByVal poValue As Object) As Integer

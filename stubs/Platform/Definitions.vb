@@ -97,7 +97,3 @@ Namespace T4.Definitions
     End Enum
 
 End Namespace
-
-Namespace T4.Exceptions
-    ' The namespace is imported by the library but none of its types is used.
-End Namespace

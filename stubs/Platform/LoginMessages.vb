@@ -77,23 +77,10 @@ Namespace T4.Messages
             MyBase.New(MessageType.UserAccount)
         End Sub
 
-        Public Property UserID As String
         Public Property AccountID As String
         Public Property Account As String
         Public Property AccountName As String
         Public Property DisplayName As String
-    End Class
-
-    Public Class MsgUserSetting
-        Inherits Message
-
-        Public Sub New()
-            MyBase.New(MessageType.UserSetting)
-        End Sub
-
-        Public Property UserID As String
-        Public Property Name As String
-        Public Property Value As String
     End Class
 
     Public Class MsgConnectionSettings

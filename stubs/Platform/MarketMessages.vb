@@ -280,7 +280,6 @@ Namespace T4.Messages
         End Sub
 
         Public Property MarketID As String
-        Public Property Price As Decimal
     End Class
 
 End Namespace

@@ -38,10 +38,6 @@ Namespace T4
             Return Nothing
         End Function
 
-        Public Overrides Function ToString() As String
-            Return Value.ToString(Globalization.CultureInfo.InvariantCulture)
-        End Function
-
     End Structure
 
 End Namespace

@@ -25,8 +25,7 @@ Public Class AccountTests
     Public Sub SubscribeCallbackRunsAfterSync()
         Using loPlatform As New TestPlatform
             AddMarket(loPlatform, "M1", "USD", 1D)
-            Dim loHost As Host = LoginWith(loPlatform, "A1")
-            Try
+            Using loHost As Host = LoginWith(loPlatform, "A1")
                 Dim loAccount As Account = loHost.Accounts("A1")
                 Dim loComplete As AccountCompleteEventArgs = Nothing
                 loAccount.Subscribe(Sub(e) loComplete = e)
@@ -47,9 +46,7 @@ Public Class AccountTests
                 Assert.Same(loAccount, loComplete.Account)
                 Assert.True(loComplete.Account.Complete)
                 Assert.Equal(10000D, loComplete.Account.Balance)
-            Finally
-                loHost.Dispose()
-            End Try
+            End Using
         End Using
     End Sub
 
@@ -58,8 +55,7 @@ Public Class AccountTests
         Using loPlatform As New TestPlatform
             AddMarket(loPlatform, "M1", "EUR", 1.5D, ContractType.FUTURE, 50)
             AddMarket(loPlatform, "M2", "USD", 1D, ContractType.Binary)
-            Dim loHost As Host = LoginWith(loPlatform, "A1")
-            Try
+            Using loHost As Host = LoginWith(loPlatform, "A1")
                 Dim loAccount As Account = loHost.Accounts("A1")
                 loAccount.Subscribe()
                 loPlatform.Send(New Messages.MsgAccountUpdate3 With {.AccountID = "A1", .Status = AccountStatus.Active, .Balance = 10000, .RPL = -200, .Margin = 3000})
@@ -74,9 +70,7 @@ Public Class AccountTests
                 Assert.True(TestPlatform.WaitUntil(Function() loAccount.Positions("M1").UPL <> 0 AndAlso loAccount.Positions("M2").UPL <> 0))
                 ' M1: (101 - 100) * 2 * 50 = 100 EUR = 150 USD; the binary long's loss of 20 is left out.
                 Assert.Equal({100D, -20D, 150D, 6950D}, {loAccount.Positions("M1").UPL, loAccount.Positions("M2").UPL, loAccount.UPL, loAccount.AvailableCash})
-            Finally
-                loHost.Dispose()
-            End Try
+            End Using
         End Using
     End Sub
 
@@ -85,8 +79,7 @@ Public Class AccountTests
         Using loPlatform As New TestPlatform
             AddMarket(loPlatform, "M1", "USD", 1D)
             AddMarket(loPlatform, "M2", "USD", 1D)
-            Dim loHost As Host = LoginWith(loPlatform, "A1")
-            Try
+            Using loHost As Host = LoginWith(loPlatform, "A1")
                 Dim loAccount As Account = loHost.Accounts("A1")
                 Dim loRemoved As New Concurrent.ConcurrentQueue(Of String)
                 AddHandler loAccount.OrderRemoved, Sub(e) loRemoved.Enqueue(String.Join(",", e.Orders.Select(Function(o) o.UniqueID)))
@@ -104,17 +97,14 @@ Public Class AccountTests
                 Assert.True(TestPlatform.WaitUntil(Function() loRemoved.Count = 2))
                 Assert.Equal({"F1", "F2"}, loRemoved.ToArray())
                 Assert.True(loAccount.Orders.Contains("W1"))
-            Finally
-                loHost.Dispose()
-            End Try
+            End Using
         End Using
     End Sub
 
     <Fact>
     Public Sub NotAccessibleStopsEventsAndDetailsResubscribe()
         Using loPlatform As New TestPlatform
-            Dim loHost As Host = LoginWith(loPlatform, "A1")
-            Try
+            Using loHost As Host = LoginWith(loPlatform, "A1")
                 Dim loAccount As Account = loHost.Accounts("A1")
                 Dim liUpdates, liDetails As Integer
                 AddHandler loAccount.AccountUpdate, Sub(e) liUpdates += 1
@@ -140,17 +130,14 @@ Public Class AccountTests
                 Assert.Equal(1, liDetails)
                 Assert.Equal("1002", loAccount.AccountNumber)
                 Assert.False(loAccount.Complete)
-            Finally
-                loHost.Dispose()
-            End Try
+            End Using
         End Using
     End Sub
 
     <Fact>
     Public Sub ReconnectResubscribesAndUnsubscribeSendsNoBuffer()
         Using loPlatform As New TestPlatform
-            Dim loHost As Host = LoginWith(loPlatform, "A1", "A2")
-            Try
+            Using loHost As Host = LoginWith(loPlatform, "A1", "A2")
                 Dim loAccount As Account = loHost.Accounts("A1")
                 Dim loStatuses As New Concurrent.ConcurrentQueue(Of AccountStatus)
                 AddHandler loAccount.AccountUpdate, Sub(e) loStatuses.Enqueue(e.Account.Status)
@@ -169,9 +156,7 @@ Public Class AccountTests
                 Dim loUnsubscribe = loPlatform.WaitFor(Of Messages.MsgAccountSubscribe)(Function(m) m.Subscribe = AccountBuffer.None)
                 Assert.Equal({"A1", "0"}, {loUnsubscribe.Accounts.Single().AccountID, loUnsubscribe.Accounts.Single().LastUpdate.ToString()})
                 Assert.False(loAccount.Subscribed)
-            Finally
-                loHost.Dispose()
-            End Try
+            End Using
         End Using
     End Sub
 
@@ -181,8 +166,7 @@ Public Class AccountTests
             ' Processed in one batch before the user's account: a failure would lose the account.
             loPlatform.LoginResponse.Messages.Add(New Messages.MsgAccountUpdate3 With {.Balance = 1})
             loPlatform.LoginResponse.Messages.Add(New Messages.MsgAccountDetails With {.AccountID = "X"})
-            Dim loHost As Host = LoginWith(loPlatform, "A1")
-            Try
+            Using loHost As Host = LoginWith(loPlatform, "A1")
                 Assert.Equal(1, loHost.Accounts.Count)
                 Assert.Null(loHost.Accounts("X"))
 
@@ -197,9 +181,7 @@ Public Class AccountTests
                 Assert.True(TestPlatform.WaitUntil(Function() loResponse IsNot Nothing AndAlso loNotify IsNot Nothing))
                 Assert.Equal(250D, loResponse.Response.Margin)
                 Assert.Equal({"Margin call", "True"}, {loNotify.Text, loNotify.Important.ToString()})
-            Finally
-                loHost.Dispose()
-            End Try
+            End Using
         End Using
     End Sub
 

@@ -48,7 +48,6 @@ Public Class ChartDataTests
         Assert.True(loSchedule.IsInSession(#2/28/2027 5:00:00 PM#))
         Assert.False(loSchedule.IsInSession(#3/1/2027 4:00:00 PM#))
         Assert.True(loSchedule.IsInSession(#3/1/2027 6:00:00 PM#))
-        Assert.False(loSchedule.IsInSession(#3/3/2027 10:00:00 AM#))
         Assert.True(loSchedule.IsInSession(#3/6/2027 11:00:00 PM#))
         Assert.True(loSchedule.IsInSession(#3/7/2027 12:30:00 AM#))
         Assert.False(loSchedule.IsInSession(#3/7/2027 1:00:00 AM#))

@@ -63,8 +63,7 @@ Public Class FormTests
     <Fact>
     Public Sub ChangePasswordFormSendsOrRefuses()
         Using loPlatform As New TestPlatform
-            Dim loHost As Host = loPlatform.Login()
-            Try
+            Using loHost As Host = loPlatform.Login()
                 Using PlayUser(Fill("txtNewPassword", "a", "txtConfirm", "b"), CancelWhenStatus("differ"))
                     Assert.False(loHost.ChangePassword())
                 End Using
@@ -80,9 +79,7 @@ Public Class FormTests
                 End Using
                 Dim loSent = loPlatform.WaitFor(Of Messages.MsgChangePassword)()
                 Assert.Equal({"U1", "secret", "n1"}, {loSent.UserID, loSent.Password, loSent.NewPassword})
-            Finally
-                loHost.Dispose()
-            End Try
+            End Using
         End Using
     End Sub
 

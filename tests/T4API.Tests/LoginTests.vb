@@ -8,8 +8,7 @@ Public Class LoginTests
         Using loPlatform As New TestPlatform
             loPlatform.LoginResponse.BrandName = "Brand A"
             loPlatform.LoginResponse.Messages.Add(New Messages.MsgUserAccount With {.AccountID = "A1", .Account = "1001", .AccountName = "Main"})
-            Dim loHost As Host = loPlatform.Login("trader")
-            Try
+            Using loHost As Host = loPlatform.Login("trader")
                 Assert.Equal("U1", loHost.MasterUser.UserID)
                 Dim loLogin = loPlatform.WaitFor(Of Messages.MsgLogin)()
                 Assert.Equal({"FIRM", "Tests 1.0", "trader", "secret"}, {loLogin.Firm, loLogin.AppName, loLogin.Username, loLogin.Password})
@@ -18,9 +17,8 @@ Public Class LoginTests
                 Assert.True(loHost.Brand.Loaded)
                 Assert.Equal("Brand A", loHost.Brand.BrandName)
                 Assert.True(loHost.IsConnected)
-            Finally
-                loHost.Dispose()
-            End Try
+                Assert.Null(loHost.PerformanceMonitor)
+            End Using
         End Using
     End Sub
 
@@ -58,8 +56,7 @@ Public Class LoginTests
     <Fact>
     Public Sub DroppedConnectionIsReportedAndLoggedInAgain()
         Using loPlatform As New TestPlatform
-            Dim loHost As Host = loPlatform.Login()
-            Try
+            Using loHost As Host = loPlatform.Login()
                 Dim loResults As New Concurrent.ConcurrentQueue(Of LoginResult)
                 Dim lsReason As String = Nothing
                 AddHandler loHost.LoginResponse, Sub(e)
@@ -71,9 +68,7 @@ Public Class LoginTests
                 Assert.Equal({LoginResult.ServerDisconnected, LoginResult.Success}, loResults.Take(2).ToArray())
                 Assert.Equal(2, loPlatform.LoginCount)
                 Assert.False(String.IsNullOrEmpty(lsReason))
-            Finally
-                loHost.Dispose()
-            End Try
+            End Using
         End Using
     End Sub
 

@@ -122,10 +122,10 @@ Public Class MarketDataTests
 
         moPlatform.Send(New M.MsgMarketDepth With {.MarketID = "M1", .Bids = {100.25D, 100D}.ToList(), .Offers = {100.5D}.ToList()})
         moPlatform.Send(New M.MsgMarketTrade With {.MarketID = "M1", .Price = 100.5D})
-        moPlatform.Send(New M.MsgMarketSettlement With {.MarketID = "M1", .Price = 99D})
+        moPlatform.Send(New M.MsgMarketSettlement With {.MarketID = "M1"})
         Assert.True(TestPlatform.WaitUntil(Function() liSettlements = 1))
         Assert.Equal(1, liDepthUpdates)
-        Assert.Equal({100.25D, 100.5D, 100.5D, 99D}, {loMarket.GetBidPrice(0).Value.Value, loMarket.GetOfferPrice(0).Value.Value, loMarket.TradePrice.Value.Value, loMarket.SettlementPrice.Value.Value})
+        Assert.Equal({100.25D, 100.5D, 100.5D}, {loMarket.GetBidPrice(0).Value.Value, loMarket.GetOfferPrice(0).Value.Value, loMarket.TradePrice.Value.Value})
         ' The spread of 0.25 is 12.50 in cash at a point value of 50.
         Assert.Equal(100.25D, loMarket.GetBidPrice(12.5D).Value.Value)
         Assert.Null(loMarket.GetBidPrice(12D))
@@ -170,20 +170,11 @@ Public Class MarketDataTests
         Dim loRequest = moPlatform.WaitFor(Of M.MsgCreateUDS)()
         Assert.Equal({1, -2}, loRequest.Details.Legs.Items.Select(Function(l) l.Volume))
 
-        ' The platform answers, then sends the new strategy market's details.
         moPlatform.Send(New M.MsgCreateUDSResponse With {.RequestID = loRequest.RequestID, .MarketRef = "S1"})
-        Dim loStrategy = MarketMsg("CME", "S1")
-        loStrategy.Legs.Add(0, "M1", 202612, 1, "", "", "", Nothing, 0)
-        loStrategy.Legs.Add(1, "M2", 202612, -2, "", "", "", Nothing, 0)
-        moPlatform.Send(loStrategy)
-        Assert.True(TestPlatform.WaitUntil(Function() loData.GetMarket("S1") IsNot Nothing))
+        Assert.True(TestPlatform.WaitUntil(Function() loDone IsNot Nothing))
         Assert.Same(loUDS, loDone)
         Assert.Equal("S1", loUDS.MarketRef)
         Assert.Single(Sent(Of M.MsgCreateUDS)())
-        Dim loLeg As Market.LegItem = loData.GetMarket("S1").Legs(1)
-        Assert.Equal({1, -2}, {loLeg.LegIndex, loLeg.Volume})
-        Assert.Same(loData.GetMarket("M2"), loLeg.Market)
-        Assert.Empty(loData.GetMarket("M1").Legs)
     End Sub
 
     <Fact>

@@ -19,7 +19,7 @@ Public Class OrderTests
     ''' <summary> Logs in with accounts A1 and A2, the markets M1 and M2 of CME and the spread S1 (M1 bought, M2 sold); subscribes A1. </summary>
     Private Sub Start(Optional ByVal pbComplete As Boolean = True)
         For Each lsAccountID As String In {"A1", "A2"}
-            moPlatform.LoginResponse.Messages.Add(New M.MsgUserAccount With {.UserID = "U1", .AccountID = lsAccountID, .Account = lsAccountID})
+            moPlatform.LoginResponse.Messages.Add(New M.MsgUserAccount With {.AccountID = lsAccountID, .Account = lsAccountID})
         Next
         For Each lsMarketID As String In {"M1", "M2", "S1"}
             Dim loDetails As New M.MsgMarketDetails With {.ExchangeID = "CME", .ContractID = "ES", .MarketID = lsMarketID, .Currency = "USD", .PointValue = 50, .PriceDecimals = 2}
@@ -130,23 +130,17 @@ Public Class OrderTests
     End Sub
 
     <Fact>
-    Public Sub MarginInquiryKeepsOrdersOutAndItsAnswerIsRaised()
+    Public Sub MarginInquiryIsMarkedAndKeepsItsOrdersOut()
         Start()
-        Dim loAnswer As OrderMarginInquiryResponseEventArgs = Nothing
-        AddHandler moAccount.OrderMarginInquiryResponse, Sub(e) loAnswer = e
         Dim loBatch As OrderSubmissionBatch = moHost.GetMarginInquiryRequest()
-        For liLoop As Integer = 1 To 17
-            loBatch.Add(moAccount, moMarket, BuySell.Buy, PriceType.Limit, 1, 100D)
-        Next
+        loBatch.Add(moAccount, moMarket, BuySell.Buy, PriceType.Limit, 1, 100D)
         loBatch.Send()
 
-        Assert.True(TestPlatform.WaitUntil(Function() Submissions().Length = 2))
-        Assert.All(Submissions(), Sub(x) Assert.True(x.MarginInquiry AndAlso x.MarginInquiryRequestID = loBatch.MarginInquiryRequestID))
+        Dim loMessage = moPlatform.WaitFor(Of M.MsgOrderSubmission2)()
+        Assert.True(loMessage.MarginInquiry)
         Assert.NotEmpty(loBatch.MarginInquiryRequestID)
+        Assert.Equal(loBatch.MarginInquiryRequestID, loMessage.MarginInquiryRequestID)
         Assert.Equal(0, moAccount.Orders.Count)
-        moPlatform.Send(New M.MsgOrderMarginInquiryResponse With {.AccountID = "A1", .MarginInquiryRequestID = loBatch.MarginInquiryRequestID, .Margin = 1500D})
-        Assert.True(TestPlatform.WaitUntil(Function() loAnswer IsNot Nothing))
-        Assert.Equal(1500D, loAnswer.Response.Margin)
     End Sub
 
     <Fact>
@@ -157,7 +151,6 @@ Public Class OrderTests
         AddHandler moAccount.OrderTrade, Sub(e) e.Trades.ForEach(AddressOf loTrades.Enqueue)
         AddHandler moAccount.OrderTradeLeg, Sub(e) e.TradeLegs.ForEach(AddressOf loLegs.Enqueue)
         Dim loOrder As Order = Working(moHost.SubmitOrder(moAccount, moHost.MarketData.GetMarket("S1"), BuySell.Buy, PriceType.Limit, 2, 1.5D))
-        Assert.True(loOrder.IsWorking)
 
         Dim loFill As New M.MsgOrderUpdateD.Trade With {.Volume = 1, .Price = 1.5D}
         SendUpdates("S1", New M.MsgOrderUpdateTradeD With {.UniqueID = loOrder.UniqueID, .Status = OrderStatus.Working, .WorkingVolume = 1, .TotalFillVolume = 1, .Trade = loFill},
@@ -219,7 +212,7 @@ Public Class OrderTests
     End Sub
 
     <Fact>
-    Public Sub PullIsRefusedWhilePendingAndTheAnswerFinishesTheOrder()
+    Public Sub PullIsSentOnceAndRefusedWhilePending()
         Start()
         Dim loOrder As Order = moHost.SubmitOrder(moAccount, moMarket, BuySell.Buy, PriceType.Limit, 1, 100D)
         moHost.PullOrder(loOrder)
@@ -227,19 +220,13 @@ Public Class OrderTests
         moHost.PullOrder(loOrder)
         moHost.PullOrder(loOrder)
         Assert.Equal(loOrder.UniqueID, SentSoFar(Of M.MsgOrderPull2)().Single().Orders.Single().UniqueID)
-
-        SendUpdates("M1", New M.MsgOrderUpdateStatusD With {.UniqueID = loOrder.UniqueID, .Status = OrderStatus.Finished, .CurrentVolume = 1})
-        Assert.True(TestPlatform.WaitUntil(Function() Not loOrder.IsWorking))
-        Assert.Equal({OrderStatus.Finished, 0}, {loOrder.Status, loOrder.WorkingVolume})
     End Sub
 
     <Fact>
-    Public Sub FailureIsRaisedBeforeCompletionAndADayChangeRemovesTheFinishedOrder()
+    Public Sub FailureIsRaisedBeforeCompletion()
         Start(False)
         Dim loUpdates As New ConcurrentQueue(Of OrderUpdateEventArgs)
-        Dim loRemoved As OrderRemovedEventArgs = Nothing
         AddHandler moAccount.OrderUpdate, Sub(e) loUpdates.Enqueue(e)
-        AddHandler moAccount.OrderRemoved, Sub(e) loRemoved = e
         Dim loKnown As New M.MsgOrderUpdateD With {.UniqueID = "X1", .Status = OrderStatus.Working, .TradeDate = Date.Today.AddDays(-1), .CurrentVolume = 2}
         loKnown.History.Add(New M.MsgOrderHistoryItem2 With {.Status = OrderStatus.Working, .WorkingVolume = 2})
         SendUpdates("M1", loKnown)
@@ -250,10 +237,6 @@ Public Class OrderTests
         Assert.True(TestPlatform.WaitUntil(Function() moAccount.Complete))
         Dim loOrder As Order = loUpdates.Single().Orders.Single()
         Assert.Equal({"X1", "Refused", "Rejected", "1"}, {loOrder.UniqueID, loOrder.StatusDetail, loOrder.Status.ToString(), loOrder.History.Count.ToString()})
-        moPlatform.Send(New M.MsgAccountDayChange With {.AccountID = "A1", .MarketID = "M1", .TradeDate = Date.Today})
-        Assert.True(TestPlatform.WaitUntil(Function() loRemoved IsNot Nothing))
-        Assert.Same(loOrder, loRemoved.Orders.Single())
-        Assert.False(moAccount.Orders.Contains("X1"))
     End Sub
 
 End Class

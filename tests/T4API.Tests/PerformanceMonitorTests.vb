@@ -1,17 +1,15 @@
 Imports Xunit
 
-''' <summary> The performance monitor of a master user in the "Monitor" role. </summary>
+''' <summary> The performance monitor of a master user in the "Monitor" role; a user without the role gets none (LoginTests). </summary>
 Public Class PerformanceMonitorTests
 
     <Fact>
     Public Sub MonitorRoleSubscribesAndRaisesTraceMessages()
         Using loPlatform As New TestPlatform
             loPlatform.LoginResponse.Roles.Add("Monitor")
-            Dim loHost As Host = loPlatform.Login()
-            Try
+            Using loHost As Host = loPlatform.Login()
                 Dim loMonitor As PerformanceMonitor = loHost.PerformanceMonitor
                 Assert.NotNull(loMonitor)
-                Assert.Same(loMonitor, loHost.PerformanceMonitor)
                 loPlatform.WaitFor(Of Messages.MsgDumpDataRequest)()
 
                 Dim loTrace As Messages.Message = Nothing
@@ -19,21 +17,7 @@ Public Class PerformanceMonitorTests
                 loPlatform.Send(New Messages.MsgDumpDataResponse With {.Data = "orders: 3"})
                 Assert.True(TestPlatform.WaitUntil(Function() loTrace IsNot Nothing))
                 Assert.Equal("orders: 3", DirectCast(loTrace, Messages.MsgDumpDataResponse).Data)
-            Finally
-                loHost.Dispose()
-            End Try
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub UserWithoutMonitorRoleGetsNothing()
-        Using loPlatform As New TestPlatform
-            Dim loHost As Host = loPlatform.Login()
-            Try
-                Assert.Null(loHost.PerformanceMonitor)
-            Finally
-                loHost.Dispose()
-            End Try
+            End Using
         End Using
     End Sub
 
