@@ -17,7 +17,6 @@ Public Class LoginTests
                 Assert.True(loHost.Brand.Loaded)
                 Assert.Equal("Brand A", loHost.Brand.BrandName)
                 Assert.True(loHost.IsConnected)
-                Assert.Null(loHost.PerformanceMonitor)
             End Using
         End Using
     End Sub

@@ -1,6 +1,6 @@
 Imports Xunit
 
-''' <summary> The performance monitor of a master user in the "Monitor" role; a user without the role gets none (LoginTests). </summary>
+''' <summary> The performance monitor of a master user in the "Monitor" role. </summary>
 Public Class PerformanceMonitorTests
 
     <Fact>
@@ -17,6 +17,15 @@ Public Class PerformanceMonitorTests
                 loPlatform.Send(New Messages.MsgDumpDataResponse With {.Data = "orders: 3"})
                 Assert.True(TestPlatform.WaitUntil(Function() loTrace IsNot Nothing))
                 Assert.Equal("orders: 3", DirectCast(loTrace, Messages.MsgDumpDataResponse).Data)
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UserWithoutMonitorRoleGetsNothing()
+        Using loPlatform As New TestPlatform
+            Using loHost As Host = loPlatform.Login()
+                Assert.Null(loHost.PerformanceMonitor)
             End Using
         End Using
     End Sub
