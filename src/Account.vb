@@ -517,9 +517,9 @@ Public Class Account
     If moAccountMessage.LossLimit > 0 Then
       ' Takes the worse of the overall loss against LossLimit and the day loss against
       ' DayLossLimit. Day loss leaves out OvernightUPL and fees. The day check only runs when
-      ' LossLimit is positive.
+      ' LossLimit and DayLossLimit are positive.
       liLossLimit = Math.Max(CalcPC(-ldecPLToCheck, Convert.ToDecimal(moAccountMessage.LossLimit)),
-                             CalcPC(-Convert.ToDecimal(moUpdateMessage.RPL + mdecUPL - moUpdateMessage.OvernightUPL), Convert.ToDecimal(moAccountMessage.DayLossLimit)))
+                             If(moAccountMessage.DayLossLimit > 0, CalcPC(-Convert.ToDecimal(moUpdateMessage.RPL + mdecUPL - moUpdateMessage.OvernightUPL), Convert.ToDecimal(moAccountMessage.DayLossLimit)), 0))
     Else
       liLossLimit = 0
     End If
@@ -529,7 +529,7 @@ Public Class Account
       ' Same as the fixed limits, but each limit is a percentage of (Balance - MinBalance). For
       ' example, 10000 at LossLimitPC 20 is a 2000 limit, so a 500 loss reads as 25.
       liLossLimitPC = Math.Max(CalcPC(-ldecPLToCheck, Convert.ToDecimal(moUpdateMessage.Balance - moAccountMessage.MinBalance) * moAccountMessage.LossLimitPC / 100),
-                               CalcPC(-Convert.ToDecimal(moUpdateMessage.RPL + mdecUPL - moUpdateMessage.OvernightUPL), Convert.ToDecimal(moUpdateMessage.Balance - moAccountMessage.MinBalance) * moAccountMessage.DayLossLimitPC / 100))
+                               If(moAccountMessage.DayLossLimitPC > 0, CalcPC(-Convert.ToDecimal(moUpdateMessage.RPL + mdecUPL - moUpdateMessage.OvernightUPL), Convert.ToDecimal(moUpdateMessage.Balance - moAccountMessage.MinBalance) * moAccountMessage.DayLossLimitPC / 100), 0))
     Else
       liLossLimitPC = 0
     End If

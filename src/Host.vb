@@ -38,15 +38,15 @@ Public Class Host
             BestInternetProvider.Init()
 
             'Login using the form
-            Dim loLogin As New frmLogin
-            Dim loResult As Host = loLogin.Display(penServer, psAppName, psAppLicense, pbSubscribeToAccounts, False)
-            ' The form is only disposed on the success path. Any exception goes to the handler
-            ' below, which shows it in a message box and returns Nothing, just like a cancelled
-            ' login.
-            loLogin.Dispose()
+            Using loLogin As New frmLogin
+                Dim loResult As Host = loLogin.Display(penServer, psAppName, psAppLicense, pbSubscribeToAccounts, False)
+                ' The form is disposed on every path. Any exception goes to the handler below,
+                ' which shows it in a message box and returns Nothing, just like a cancelled
+                ' login.
 
-            'Return our successful login
-            Return loResult
+                'Return our successful login
+                Return loResult
+            End Using
         Catch loEx As Exception
             Trace.WriteLine("Host::Login Error: " & loEx.ToString, "Error")
             MsgBox(ResourceManager.GetResourceString(GetType(Host), "Error occurred while logging in") & ": " & loEx.ToString, MsgBoxStyle.Critical, ResourceManager.GetResourceString(GetType(Host), "Login Error"))
@@ -67,14 +67,14 @@ Public Class Host
             BestInternetProvider.Init()
 
             'Login using the form
-            Dim loLogin As New frmLogin
-            ' This overload always starts on the production server type. Test environments are
-            ' only offered in the form's list when pbIncludeTestEnvironments is True.
-            Dim loResult As Host = loLogin.Display(APIServerType.Prod, psAppName, psAppLicense, pbSubscribeToAccounts, pbIncludeTestEnvironments)
-            loLogin.Dispose()
+            Using loLogin As New frmLogin
+                ' This overload always starts on the production server type. Test environments are
+                ' only offered in the form's list when pbIncludeTestEnvironments is True.
+                Dim loResult As Host = loLogin.Display(APIServerType.Prod, psAppName, psAppLicense, pbSubscribeToAccounts, pbIncludeTestEnvironments)
 
-            'Return our successful login
-            Return loResult
+                'Return our successful login
+                Return loResult
+            End Using
         Catch loEx As Exception
             Trace.WriteLine("Host::Login Error: " & loEx.ToString, "Error")
             MsgBox(ResourceManager.GetResourceString(GetType(Host), "Error occurred while logging in") & ": " & loEx.ToString, MsgBoxStyle.Critical, ResourceManager.GetResourceString(GetType(Host), "Login Error"))

@@ -147,11 +147,11 @@ Public Class OrderHistory
 
     Public ReadOnly Property WorkingVolume() As Integer
         Get
-            ' Working volume is reported only while the order is Sent or
-            ' AwaitingExchangeResponse. For any other status this returns 0, whatever the
-            ' message holds.
+            ' Working volume is reported only while the order is Sent,
+            ' AwaitingExchangeResponse or Working. For any other status this returns 0, whatever
+            ' the message holds.
             Select Case CType(moHistory.Status, OrderStatus)
-                Case OrderStatus.Sent, OrderStatus.AwaitingExchangeResponse
+                Case OrderStatus.Sent, OrderStatus.AwaitingExchangeResponse, OrderStatus.Working
                     Return moHistory.WorkingVolume
                 Case Else
                     Return 0
@@ -299,14 +299,18 @@ Public Class OrderList : Implements IEnumerable(Of Order)
     Friend Sub Add(poOrder As Order)
         ' A second order with an existing UniqueID is ignored and the first one is kept. The
         ' sorted cache is cleared either way.
-        moDic.TryAdd(poOrder.UniqueID, poOrder)
-        moSorted = Nothing
+        SyncLock moDic
+            moDic.TryAdd(poOrder.UniqueID, poOrder)
+            moSorted = Nothing
+        End SyncLock
     End Sub
 
     Friend Sub Remove(poOrder As Order)
         ' Removing an order whose UniqueID is not present does nothing.
-        moDic.TryRemove(poOrder.UniqueID, Nothing)
-        moSorted = Nothing
+        SyncLock moDic
+            moDic.TryRemove(poOrder.UniqueID, Nothing)
+            moSorted = Nothing
+        End SyncLock
     End Sub
 
     Default Public ReadOnly Property Item(UniqueID As String) As Order
@@ -343,17 +347,19 @@ Public Class OrderList : Implements IEnumerable(Of Order)
     End Function
 
     Public Function GetSortedList() As List(Of Order)
-        ' moSorted is read once into a local, so a concurrent Add or Remove that clears it
-        ' cannot make this method return Nothing.
-        Dim loSorted As List(Of Order) = moSorted
-        If loSorted Is Nothing Then
-            loSorted = New List(Of Order)(moDic.Values)
-            loSorted.Sort(New OrderComparer())
-            ' Every caller gets this same list instance until the next Add or Remove. A change
-            ' one caller makes to it is seen by the others.
-            moSorted = loSorted
-        End If
-        Return loSorted
+        ' The list is built under the same lock as Add and Remove, so a concurrent change cannot
+        ' be lost by writing an older list back into the cache.
+        SyncLock moDic
+            Dim loSorted As List(Of Order) = moSorted
+            If loSorted Is Nothing Then
+                loSorted = New List(Of Order)(moDic.Values)
+                loSorted.Sort(New OrderComparer())
+                ' Every caller gets this same list instance until the next Add or Remove. A change
+                ' one caller makes to it is seen by the others.
+                moSorted = loSorted
+            End If
+            Return loSorted
+        End SyncLock
     End Function
 
 End Class
@@ -587,6 +593,7 @@ Public Class OrderRevisionBatch
     ''' <exception cref="ArgumentNullException"></exception>
     ''' <exception cref="ArgumentException"></exception>
     Public Sub Add(poOrder As Order, piVolume As Integer, poLimitPrice As Nullable(Of Decimal))
+        If poOrder Is Nothing Then Throw New ArgumentNullException(NameOf(poOrder))
         ' Fields that are not being revised are taken from the order's current values and sent
         ' unchanged. The request goes as the master user and is flagged manual.
         Add(poOrder, piVolume, poLimitPrice, poOrder.CurrentStopPrice, poOrder.TrailPrice, poOrder.ActivationData, poOrder.CurrentMaxShow, Host.MasterUser, True)
@@ -604,6 +611,7 @@ Public Class OrderRevisionBatch
     ''' <exception cref="ArgumentNullException"></exception>
     ''' <exception cref="ArgumentException"></exception>
     Public Sub Add(poOrder As Order, piVolume As Integer, poLimitPrice As Nullable(Of Decimal), poStopPrice As Nullable(Of Decimal))
+        If poOrder Is Nothing Then Throw New ArgumentNullException(NameOf(poOrder))
         ' Same as above, except the stop price is also supplied. Trail price, activation data
         ' and max show keep the order's current values.
         Add(poOrder, piVolume, poLimitPrice, poStopPrice, poOrder.TrailPrice, poOrder.ActivationData, poOrder.CurrentMaxShow, Host.MasterUser, True)

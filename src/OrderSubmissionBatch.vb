@@ -282,11 +282,11 @@ Public Class OrderSubmissionBatch
                 alOrders.Add(oOrder)
                 ' Add the order to the Account's Orders collection without sending notification
                 If Not MarginInquiry Then Item.Account.Orders.Add(oOrder)
-                ' A message is capped at 16 orders. Once full it is sent and dropped from the
-                ' dictionary, so the next item with the same key starts a new message with a
-                ' new OrdersLinked value. A group of 20 orders goes out as one message of 16
-                ' and one of 4.
-                If oMessage.Count >= 16 Then
+                ' A message of an unlinked batch is capped at 16 orders. Once full it is sent and
+                ' dropped from the dictionary, so the next item with the same key starts a new
+                ' message with a new OrdersLinked value. A group of 20 orders goes out as one
+                ' message of 16 and one of 4. A linked batch stays in one message.
+                If Me.OrderLink = OrderLink.None AndAlso oMessage.Count >= 16 Then
                     Host.SendMessage(oMessage, False)
                     dicMessages.Remove(Item.GroupKey)
                 End If

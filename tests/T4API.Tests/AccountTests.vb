@@ -58,6 +58,8 @@ Public Class AccountTests
             Using loHost As Host = LoginWith(loPlatform, "A1")
                 Dim loAccount As Account = loHost.Accounts("A1")
                 loAccount.Subscribe()
+                ' Overall loss limits only: a zero day limit takes no part in the warning.
+                loPlatform.Send(New Messages.MsgAccountDetails With {.AccountID = "A1", .LossLimit = 1000, .LossLimitPC = 10})
                 loPlatform.Send(New Messages.MsgAccountUpdate3 With {.AccountID = "A1", .Status = AccountStatus.Active, .Balance = 10000, .RPL = -200, .Margin = 3000})
                 loPlatform.Send(New Messages.MsgAccountPosition2 With {.AccountID = "A1", .MarketID = "M1", .Buys = 3, .Sells = 1, .AverageOpen = 100})
                 loPlatform.Send(New Messages.MsgAccountPosition2 With {.AccountID = "A1", .MarketID = "M2", .Buys = 1, .AverageOpen = 60})
@@ -70,6 +72,8 @@ Public Class AccountTests
                 Assert.True(TestPlatform.WaitUntil(Function() loAccount.Positions("M1").UPL <> 0 AndAlso loAccount.Positions("M2").UPL <> 0))
                 ' M1: (101 - 100) * 2 * 50 = 100 EUR = 150 USD; the binary long's loss of 20 is left out.
                 Assert.Equal({100D, -20D, 150D, 6950D}, {loAccount.Positions("M1").UPL, loAccount.Positions("M2").UPL, loAccount.UPL, loAccount.AvailableCash})
+                ' A net loss of 50 against a limit of 1000 (and 10 % of 10000).
+                Assert.Equal(5, loAccount.WarningLossLimit)
             End Using
         End Using
     End Sub

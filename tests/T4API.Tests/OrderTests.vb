@@ -236,7 +236,7 @@ Public Class OrderTests
         ' Before completion only the batch with the failure is raised.
         Assert.True(TestPlatform.WaitUntil(Function() moAccount.Complete))
         Dim loOrder As Order = loUpdates.Single().Orders.Single()
-        Assert.Equal({"X1", "Refused", "Rejected", "1"}, {loOrder.UniqueID, loOrder.StatusDetail, loOrder.Status.ToString(), loOrder.History.Count.ToString()})
+        Assert.Equal({"X1", "Refused", "Rejected", "1", "2"}, {loOrder.UniqueID, loOrder.StatusDetail, loOrder.Status.ToString(), loOrder.History.Count.ToString(), loOrder.History(0).WorkingVolume.ToString()})
     End Sub
 
 End Class
