@@ -1197,10 +1197,11 @@ Public Class Host
     ''' <summary>
     ''' Each of the first three parts is padded to five digits and the parts are joined, so versions
     ''' can be compared as plain numbers. For example, "4.7.12" becomes 000040000700012, which is
-    ''' 40000700012. A part above 99999 breaks this ordering, and fewer than three parts gives 0.
+    ''' 40000700012. A part above 99999 breaks this ordering, and fewer than three parts (or no
+    ''' version, as in the Disconnected response built for a message backlog) gives 0.
     ''' </summary>
     Private Function GetVersion(ByVal psVersion As String) As Long
-        Dim laSplit = psVersion.Split("."c)
+        Dim laSplit = If(psVersion, "").Split("."c)
         If laSplit.Length < 3 Then Return 0
 
         Return Convert.ToInt64(Format(Convert.ToInt32(laSplit(0)), "00000") & Format(Convert.ToInt32(laSplit(1)), "00000") & Format(Convert.ToInt32(laSplit(2)), "00000"))

@@ -309,10 +309,13 @@ Public Class OrderSubmissionBatch
             For Each oMessage In dicMessages.Values
                 Host.SendMessage(oMessage, False)
             Next
-            ' Notify order creation on the Accounts
-            For Each kvp In dicOrderArrays
-                kvp.Key.RaiseOrderUpdate(kvp.Value, False)
-            Next
+            ' Notify order creation on the Accounts. A margin inquiry's orders are not the
+            ' account's, so they are handed to the callback only.
+            If Not MarginInquiry Then
+                For Each kvp In dicOrderArrays
+                    kvp.Key.RaiseOrderUpdate(kvp.Value, False)
+                Next
+            End If
         Finally
             ' Release lock
             Host.ExitLock("OrderSubmissionBatch::Send")

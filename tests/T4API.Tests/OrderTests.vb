@@ -132,9 +132,12 @@ Public Class OrderTests
     <Fact>
     Public Sub MarginInquiryIsMarkedAndKeepsItsOrdersOut()
         Start()
+        Dim liUpdates As Integer
+        AddHandler moAccount.OrderUpdate, Sub(e) liUpdates += 1
         Dim loBatch As OrderSubmissionBatch = moHost.GetMarginInquiryRequest()
         loBatch.Add(moAccount, moMarket, BuySell.Buy, PriceType.Limit, 1, 100D)
         loBatch.Send()
+        Assert.Equal(0, liUpdates)
 
         Dim loMessage = moPlatform.WaitFor(Of M.MsgOrderSubmission2)()
         Assert.True(loMessage.MarginInquiry)
