@@ -4,7 +4,7 @@ Imports M = T4.Messages
 ''' access.
 ''' </summary>
 Public Class Trade
-    Private ReadOnly r As M.MsgOrderUpdateD.Trade
+    Private ReadOnly moTrade As M.MsgOrderUpdateD.Trade
     Public ReadOnly Order As Order
     ''' <summary>
     ''' Index is the value given by the creator of this object. TradeID depends on it staying
@@ -25,61 +25,61 @@ Public Class Trade
 
     Public ReadOnly Property Volume As Integer
         Get
-            Return r.Volume
+            Return moTrade.Volume
         End Get
     End Property
 
     Public ReadOnly Property Price As Decimal
         Get
-            Return CDec(r.Price)
+            Return moTrade.Price
         End Get
     End Property
 
     Public ReadOnly Property ResidualVolume As Integer
         Get
-            Return r.ResidualVolume
+            Return moTrade.ResidualVolume
         End Get
     End Property
 
     Public ReadOnly Property Time As Date
         Get
-            Return r.Time
+            Return moTrade.Time
         End Get
     End Property
 
     Public ReadOnly Property ExchangeTradeID As String
         Get
-            Return r.ExchangeTradeID
+            Return moTrade.ExchangeTradeID
         End Get
     End Property
 
     Public ReadOnly Property ExchangeTime As Date
         Get
-            Return r.ExchangeTime
+            Return moTrade.ExchangeTime
         End Get
     End Property
 
     Public ReadOnly Property ContraTrader As String
         Get
-            Return r.ContraTrader
+            Return moTrade.ContraTrader
         End Get
     End Property
 
     Public ReadOnly Property ContraBroker As String
         Get
-            Return r.ContraBroker
+            Return moTrade.ContraBroker
         End Get
     End Property
 
     Public ReadOnly Property TradeDate As Date
         Get
-            Return r.TradeDate
+            Return moTrade.TradeDate
         End Get
     End Property
 
     Public ReadOnly Property SequenceOrder As Integer
         Get
-            Return r.SequenceOrder
+            Return moTrade.SequenceOrder
         End Get
     End Property
 
@@ -87,7 +87,7 @@ Public Class Trade
         Me.Order = poOrder
         Me.Index = piIndex
         Me.Market = poMarket
-        Me.r = poTrade
+        Me.moTrade = poTrade
     End Sub
 
     Public Overrides Function ToString() As String

@@ -16,7 +16,7 @@ Public Class TradeLeg
 
 #Region " Private Member Declarations "
 
-    Private ReadOnly t As T4.Messages.MsgOrderUpdateD.TradeLeg
+    Private ReadOnly moTradeLeg As T4.Messages.MsgOrderUpdateD.TradeLeg
     Public ReadOnly Order As Order
     Public ReadOnly Index As Integer
     Public ReadOnly Leg As Market.LegItem
@@ -33,7 +33,7 @@ Public Class TradeLeg
 
     Public ReadOnly Property LegIndex As Integer
         Get
-            Return t.LegIndex
+            Return moTradeLeg.LegIndex
         End Get
     End Property
 
@@ -43,31 +43,31 @@ Public Class TradeLeg
     ''' </summary>
     Public ReadOnly Property Volume As Integer
         Get
-            Return t.Volume
+            Return moTradeLeg.Volume
         End Get
     End Property
 
     Public ReadOnly Property ResidualVolume As Integer
         Get
-            Return t.ResidualVolume
+            Return moTradeLeg.ResidualVolume
         End Get
     End Property
 
     Public ReadOnly Property Price As Decimal
         Get
-            Return CDec(t.Price)
+            Return moTradeLeg.Price
         End Get
     End Property
 
     Public ReadOnly Property Time As Date
         Get
-            Return t.Time
+            Return moTradeLeg.Time
         End Get
     End Property
 
     Public ReadOnly Property ExchangeTradeID As String
         Get
-            Return t.ExchangeTradeID
+            Return moTradeLeg.ExchangeTradeID
         End Get
     End Property
 
@@ -77,31 +77,31 @@ Public Class TradeLeg
     ''' </summary>
     Public ReadOnly Property ExchangeTime As Date
         Get
-            Return t.ExchangeTime
+            Return moTradeLeg.ExchangeTime
         End Get
     End Property
 
     Public ReadOnly Property ContraTrader As String
         Get
-            Return t.ContraTrader
+            Return moTradeLeg.ContraTrader
         End Get
     End Property
 
     Public ReadOnly Property ContraBroker As String
         Get
-            Return t.ContraBroker
+            Return moTradeLeg.ContraBroker
         End Get
     End Property
 
     Public ReadOnly Property TradeDate As Date
         Get
-            Return t.TradeDate
+            Return moTradeLeg.TradeDate
         End Get
     End Property
 
     Public ReadOnly Property SequenceOrder As Integer
         Get
-            Return t.SequenceOrder
+            Return moTradeLeg.SequenceOrder
         End Get
     End Property
 
@@ -115,13 +115,13 @@ Public Class TradeLeg
             ' order with volume -3 is a Buy. Zero volume counts as not positive, so it returns
             ' the side opposite the order.
             If Order.BuySell = API.BuySell.Buy Then
-                If t.Volume > 0 Then
+                If moTradeLeg.Volume > 0 Then
                     Return API.BuySell.Buy
                 Else
                     Return API.BuySell.Sell
                 End If
             Else
-                If t.Volume > 0 Then
+                If moTradeLeg.Volume > 0 Then
                     Return API.BuySell.Sell
                 Else
                     Return API.BuySell.Buy
@@ -136,7 +136,7 @@ Public Class TradeLeg
         Order = poOrder
         Me.Index = piIndex
         Me.Leg = poLeg
-        t = poTradeLeg
+        moTradeLeg = poTradeLeg
     End Sub
 
 #End Region
@@ -144,7 +144,7 @@ Public Class TradeLeg
     Public Overrides Function ToString() As String
         ' Produces "volume@price", with the price formatted by the leg's market conversion.
         ' Leg and its Market must be set or this throws.
-        Return String.Format("{0}@{1}", Volume, T4.Price.ToDisplay(CType(Leg.Market.IMarketConversion, T4.Price.IMarketConversion), New T4.Price(Me.Price)))
+        Return String.Format("{0}@{1}", Volume, T4.Price.ToDisplay(Leg.Market.IMarketConversion, New T4.Price(Me.Price)))
     End Function
 
 End Class

@@ -72,16 +72,16 @@ Public Class TradeList
     Public Overloads Function ToString() As String
 
         ' An empty list returns "". Trades are joined with ", " in insertion order.
-        Dim loString As String = ""
+        Dim lsText As String = ""
 
         For Each Trade In moQueue
-            If loString <> "" Then
-                loString = loString & ", "
+            If lsText <> "" Then
+                lsText = lsText & ", "
             End If
-            loString = loString & Trade.ToString
+            lsText = lsText & Trade.ToString
         Next
 
-        Return loString
+        Return lsText
 
     End Function
 
