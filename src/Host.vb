@@ -193,7 +193,7 @@ Public Class Host
             ' Each library is exercised with a tiny call, so a missing or wrong-architecture
             ' native DLL fails at construction with a clear message instead of failing
             ' mid-session.
-            Dim laTestDataCompress As Byte() = ZipUtil.CompressBytes(Encoding.ASCII.GetBytes("Hello World"), 1000)
+            ZipUtil.CompressBytes(Encoding.ASCII.GetBytes("Hello World"), 1000)
         Catch ex As Exception
             Throw New Exception("Host::CheckInstall Error: zlib1.dll not found or working. Note: This file has different versions with the same name for x86 and x64 environments.", ex)
         End Try
@@ -213,8 +213,8 @@ Public Class Host
 
         'Is the .NET JSON library working?
         Try
-            Dim lo2FA As New ActivationData With {.SubmitTime = DateTime.Now}
-            Dim loRes As String = ActivationData.ToInvariant(lo2FA)
+            Dim loActivationData As New ActivationData With {.SubmitTime = DateTime.Now}
+            ActivationData.ToInvariant(loActivationData)
         Catch ex As Exception
             Throw New Exception("Host::CheckInstall Error: Newtonsoft.JSON.dll not found or working.", ex)
         End Try
@@ -383,8 +383,8 @@ Public Class Host
         poMessage.ClientIP = ""
 
         Try
-            Dim host = Dns.GetHostEntry("")
-            poMessage.ClientIP = host.AddressList.FirstOrDefault(Function(x) (x.AddressFamily = AddressFamily.InterNetwork) And Not x.ToString.StartsWith("127")).ToString
+            Dim loHostEntry = Dns.GetHostEntry("")
+            poMessage.ClientIP = loHostEntry.AddressList.FirstOrDefault(Function(x) (x.AddressFamily = AddressFamily.InterNetwork) And Not x.ToString.StartsWith("127")).ToString
         Catch ex As Exception
             Trace.WriteLine("Host::GetClientIPAndMacAddress Error: " & ex.ToString, "T4API")
         End Try
@@ -579,7 +579,7 @@ Public Class Host
             For Each loMessage As Messages.Message In poMsgs
                 lnBatchIndex += 1 'NOTE: Increment at beginning of loop
 
-                Dim ldcAge As Double = CDbl(loMessage.TagAge)
+                Dim ldcAge As Double = loMessage.TagAge
                 ' Messages older than 30000 ms mean the client has fallen badly behind. The rest
                 ' of this batch is dropped by the Exit For below, and the connections are
                 ' restarted. The tiers below only trace: over 1000 ms as a warning, over 10 ms at
@@ -860,9 +860,9 @@ Public Class Host
 
     Public ReadOnly Property Version As String
         Get
-            Dim laAssembly As System.Reflection.Assembly = System.Reflection.Assembly.GetExecutingAssembly
+            Dim loAssembly As System.Reflection.Assembly = System.Reflection.Assembly.GetExecutingAssembly
             Dim lsVersion As String = "0.0.0.0"
-            For Each attr As Attribute In Attribute.GetCustomAttributes(laAssembly)
+            For Each attr As Attribute In Attribute.GetCustomAttributes(loAssembly)
                 If TypeOf attr Is AssemblyFileVersionAttribute Then
                     lsVersion = DirectCast(attr, AssemblyFileVersionAttribute).Version
                     Exit For
@@ -1210,8 +1210,7 @@ Public Class Host
 
 #Region "Order Helpers"
   Public Function GetOrderSubmission() As OrderSubmissionBatch
-    ' 0 is passed as the OrderLink, which means the order is not linked.
-    Return GetOrderSubmission(0)
+    Return GetOrderSubmission(OrderLink.None)
   End Function
 
     Public Function GetOrderSubmission(ByVal penOrderLink As OrderLink) As OrderSubmissionBatch
@@ -1220,7 +1219,7 @@ Public Class Host
 
     Public Function GetMarginInquiryRequest() As OrderSubmissionBatch
         ' This is the same batch type as an order submission, with the third argument set to True.
-        Return New OrderSubmissionBatch(Me, 0, True)
+        Return New OrderSubmissionBatch(Me, OrderLink.None, True)
     End Function
 
     Public Function GetOrderRevision() As OrderRevisionBatch
