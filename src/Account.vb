@@ -505,9 +505,9 @@ Public Class Account
     Dim lbChanged As Boolean = False
     ' Total P&L net of fees. For example, RPL -300, fees 20 and UPL -180 give -500; against
     ' Balance 10000 and MinBalance 0 the PL warning is 5.
-    Dim ldecPLToCheck = Convert.ToDecimal(moUpdateMessage.RPL - moUpdateMessage.FeesAndCommissions) + mdecUPL
+    Dim ldecPLToCheck = moUpdateMessage.RPL - moUpdateMessage.FeesAndCommissions + mdecUPL
 
-    Dim liPLPC = CalcPC(-ldecPLToCheck, Convert.ToDecimal(moUpdateMessage.Balance - moAccountMessage.MinBalance))
+    Dim liPLPC = CalcPC(-ldecPLToCheck, moUpdateMessage.Balance - moAccountMessage.MinBalance)
     If miWarningPL <> liPLPC Then
       miWarningPL = liPLPC
       lbChanged = True
@@ -518,8 +518,8 @@ Public Class Account
       ' Takes the worse of the overall loss against LossLimit and the day loss against
       ' DayLossLimit. Day loss leaves out OvernightUPL and fees. The day check only runs when
       ' LossLimit and DayLossLimit are positive.
-      liLossLimit = Math.Max(CalcPC(-ldecPLToCheck, Convert.ToDecimal(moAccountMessage.LossLimit)),
-                             If(moAccountMessage.DayLossLimit > 0, CalcPC(-Convert.ToDecimal(moUpdateMessage.RPL + mdecUPL - moUpdateMessage.OvernightUPL), Convert.ToDecimal(moAccountMessage.DayLossLimit)), 0))
+      liLossLimit = Math.Max(CalcPC(-ldecPLToCheck, moAccountMessage.LossLimit),
+                             If(moAccountMessage.DayLossLimit > 0, CalcPC(-(moUpdateMessage.RPL + mdecUPL - moUpdateMessage.OvernightUPL), moAccountMessage.DayLossLimit), 0))
     Else
       liLossLimit = 0
     End If
@@ -528,8 +528,8 @@ Public Class Account
     If moAccountMessage.LossLimitPC > 0 Then
       ' Same as the fixed limits, but each limit is a percentage of (Balance - MinBalance). For
       ' example, 10000 at LossLimitPC 20 is a 2000 limit, so a 500 loss reads as 25.
-      liLossLimitPC = Math.Max(CalcPC(-ldecPLToCheck, Convert.ToDecimal(moUpdateMessage.Balance - moAccountMessage.MinBalance) * moAccountMessage.LossLimitPC / 100),
-                               If(moAccountMessage.DayLossLimitPC > 0, CalcPC(-Convert.ToDecimal(moUpdateMessage.RPL + mdecUPL - moUpdateMessage.OvernightUPL), Convert.ToDecimal(moUpdateMessage.Balance - moAccountMessage.MinBalance) * moAccountMessage.DayLossLimitPC / 100), 0))
+      liLossLimitPC = Math.Max(CalcPC(-ldecPLToCheck, (moUpdateMessage.Balance - moAccountMessage.MinBalance) * moAccountMessage.LossLimitPC / 100),
+                               If(moAccountMessage.DayLossLimitPC > 0, CalcPC(-(moUpdateMessage.RPL + mdecUPL - moUpdateMessage.OvernightUPL), (moUpdateMessage.Balance - moAccountMessage.MinBalance) * moAccountMessage.DayLossLimitPC / 100), 0))
     Else
       liLossLimitPC = 0
     End If
@@ -542,7 +542,7 @@ Public Class Account
 
     ' Margin as a percentage of equity above MinBalance, including P&L. For example, margin 3000
     ' against 10000 - 500 gives 31.
-    Dim liMarginPC = CalcPC(moUpdateMessage.Margin, Convert.ToDecimal(moUpdateMessage.Balance - moAccountMessage.MinBalance) + ldecPLToCheck)
+    Dim liMarginPC = CalcPC(moUpdateMessage.Margin, moUpdateMessage.Balance - moAccountMessage.MinBalance + ldecPLToCheck)
     If miWarningMargin <> liMarginPC Then
       miWarningMargin = liMarginPC
       lbChanged = True

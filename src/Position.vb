@@ -49,7 +49,7 @@ Public Class Position
         ' lookup.
         If moMessage.Buys > moMessage.Sells Then
             ' Net long
-            Dim oBid As Price? = moMarket.GetBidPrice(FromUSD(CDec(Account.WideMarket)))
+            Dim oBid As Price? = moMarket.GetBidPrice(FromUSD(Account.WideMarket))
             If oBid.HasValue Then
                 ' A missing bid leaves UPL at 0 rather than keeping the previous value.
                 decUPL = ((oBid.Value - AverageOpenPrice) * CLng(moMessage.Buys - moMessage.Sells)).ToCash(moMarket.IMarketConversion)
@@ -61,7 +61,7 @@ Public Class Position
             End If
         ElseIf moMessage.Buys < moMessage.Sells Then
             ' Net short
-            Dim oAsk As Price? = moMarket.GetOfferPrice(FromUSD(CDec(Account.WideMarket)))
+            Dim oAsk As Price? = moMarket.GetOfferPrice(FromUSD(Account.WideMarket))
             If oAsk.HasValue Then
                 ' Net is negative here, so a price below the average open yields a gain.
                 ' Example: short 2 at 100 with an ask of 98 gives (98 - 100) * -2 = 4 price
@@ -112,7 +112,7 @@ Public Class Position
 
     Public ReadOnly Property RPL As Decimal
         Get
-            Return Convert.ToDecimal(moMessage.RPL)
+            Return moMessage.RPL
         End Get
     End Property
 
@@ -124,31 +124,31 @@ Public Class Position
 
     Public ReadOnly Property OvernightUPL As Decimal
         Get
-            Return Convert.ToDecimal(moMessage.OvernightUPL)
+            Return moMessage.OvernightUPL
         End Get
     End Property
 
     Public ReadOnly Property AverageOpenPrice As Decimal
         Get
-            Return CDec(moMessage.AverageOpenPrice(moMarket.IMarketConversion))
+            Return moMessage.AverageOpenPrice(moMarket.IMarketConversion)
         End Get
     End Property
 
     Public ReadOnly Property TotalBuyFillPrice As Decimal
         Get
-            Return CDec(moMessage.TotalBuyFillPrice(moMarket.IMarketConversion))
+            Return moMessage.TotalBuyFillPrice(moMarket.IMarketConversion)
         End Get
     End Property
 
     Public ReadOnly Property TotalSellFillPrice As Decimal
         Get
-            Return CDec(moMessage.TotalSellFillPrice(moMarket.IMarketConversion))
+            Return moMessage.TotalSellFillPrice(moMarket.IMarketConversion)
         End Get
     End Property
 
     Public ReadOnly Property Margin As Decimal
         Get
-            Return Convert.ToDecimal(moMessage.Margin)
+            Return moMessage.Margin
         End Get
     End Property
 
@@ -173,13 +173,13 @@ Public Class Position
     ''' </summary>
     Public ReadOnly Property PL As Decimal
         Get
-            Return Convert.ToDecimal(moMessage.RPL) + mdecUPL
+            Return moMessage.RPL + mdecUPL
         End Get
     End Property
 
     Public ReadOnly Property PLTrade As Decimal
         Get
-            Return Convert.ToDecimal(moMessage.RPL) + mdecUPLT
+            Return moMessage.RPL + mdecUPLT
         End Get
     End Property
 
@@ -214,7 +214,7 @@ Public Class Position
 
     Public ReadOnly Property FeesAndCommissions As Decimal
         Get
-            Return Convert.ToDecimal(moMessage.FeesAndCommissions)
+            Return moMessage.FeesAndCommissions
         End Get
     End Property
 
