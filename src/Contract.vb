@@ -103,7 +103,7 @@ Public Class Contract
   ''' empty ContractDetails is used instead, so Details is not Nothing after the first message.
   ''' </summary>
   Friend Sub ProcessContractDetails(ByVal poMessage As Messages.MsgContractDetails2)
-    moDetails = CType(poMessage, Messages.MsgContractDetails2)
+    moDetails = poMessage
     moContractDetails = Newtonsoft.Json.JsonConvert.DeserializeObject(Of ContractDetails)(moDetails.DetailsJSON)
     If moContractDetails Is Nothing Then
       moContractDetails = New ContractDetails
@@ -377,11 +377,6 @@ Public Class Contract
 
 #Region "Quote Feed - Internal member functions"
   Friend Sub ProcessContractQuote(ByVal poMessage As T4.Messages.MsgContractQuoteD2)
-    If (miQuoteSequence >= 0) AndAlso (poMessage.Sequence >= 0) Then
-      Dim liNextSequence As Integer = miQuoteSequence + 1
-      Dim liReceivedSequence As Integer = poMessage.Sequence
-    End If
-
     ' A negative sequence never overwrites the last stored sequence; only non-negative values are
     ' kept.
     If (poMessage.Sequence >= 0) Then
@@ -509,11 +504,11 @@ Public Class ContractList : Implements IEnumerable(Of Contract)
 
 #Region "Data processing"
   Friend Sub ProcessContractDetails(ByVal poMessage As Messages.Message)
-    Dim moDetails As Messages.MsgContractDetails2 = CType(poMessage, Messages.MsgContractDetails2)
+    Dim loDetails As Messages.MsgContractDetails2 = CType(poMessage, Messages.MsgContractDetails2)
     ' The first details message creates the contract, and later ones update the same instance, so
     ' references callers already hold stay current.
-    Dim loContract As Contract = moDic.GetOrAdd(moDetails.ContractID, Function(key) New Contract(moData, moExchange))
-    loContract.ProcessContractDetails(moDetails)
+    Dim loContract As Contract = moDic.GetOrAdd(loDetails.ContractID, Function(key) New Contract(moData, moExchange))
+    loContract.ProcessContractDetails(loDetails)
     moData.RaiseContractDetails(loContract)
   End Sub
 
@@ -522,7 +517,7 @@ Public Class ContractList : Implements IEnumerable(Of Contract)
   ''' </summary>
   Friend Sub ProcessContractDetailsMulti(ByVal poMessage As Messages.Message)
     Dim loMessage As Messages.MsgContractDetailsMulti = CType(poMessage, Messages.MsgContractDetailsMulti)
-    For Each loDetails As Messages.MsgContractDetails2 In CType(loMessage, Messages.MessageArray)
+    For Each loDetails As Messages.MsgContractDetails2 In loMessage
       moDic.GetOrAdd(loDetails.ContractID, Function(key) New Contract(moData, moExchange)).ProcessContractDetails(loDetails)
     Next
   End Sub
