@@ -61,7 +61,7 @@ Public Class APIConfiguration
             mdServerDate = New Date(0)
         End Try
 
-        Dim lpSTH As IConfigurationSectionHandler = New SingleTagSectionHandler
+        Dim loSectionHandler As IConfigurationSectionHandler = New SingleTagSectionHandler
 
         For Each loChildNode As XmlNode In poNode.ChildNodes
 
@@ -74,7 +74,7 @@ Public Class APIConfiguration
                     Case "NewVersion"
 
                         ' The element's attributes become key/value pairs.
-                        moNewVersion = CType(lpSTH.Create(Nothing, Nothing, loChildNode), IDictionary)
+                        moNewVersion = CType(loSectionHandler.Create(Nothing, Nothing, loChildNode), IDictionary)
 
                     Case "Connections"
 
@@ -138,7 +138,7 @@ Public Class APIConfiguration
         Dim retCfg As ConnectionSvrConfiguration = New ConnectionSvrConfiguration(CType(-1, Connections.Application))
         If list IsNot Nothing Then
             For Each conn In list
-                Dim cht = New Hashtable From {
+                Dim loServerSettings = New Hashtable From {
                 {"HostAddress", conn.HostAddress},
                 {"Type", conn.Type},
                 {"Timer", conn.Timer},
@@ -149,7 +149,7 @@ Public Class APIConfiguration
                 {"LogDepth", "False"},
                 {"LogMisc", "True"}
                 }
-                Dim svrCfg As New Connections.ConnectionSvrConfiguration.ConnectionServer(cht, CType(-1, Connections.Application))
+                Dim svrCfg As New Connections.ConnectionSvrConfiguration.ConnectionServer(loServerSettings, CType(-1, Connections.Application))
                 ' Adds through the private field moList by name. Renaming that field makes
                 ' GetField return Nothing, so this fails at run time.
                 DirectCast(GetType(ConnectionSvrConfiguration).GetField("moList", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(retCfg), IList).Add(svrCfg)
